@@ -1,0 +1,142 @@
+Imports System.IO
+
+Imports EclipseShared
+Imports EclipseShared.SharedStuff
+
+Imports FileVault
+
+''' <summary>
+''' A proposed draft. A .doc is converted to filtered HTML and PDF and then filed; a ready .htm or
+''' .pdf is filed as it is.
+''' </summary>
+Public Class ProposedDraftObj
+    Implements LegislativeDocument
+
+    Dim _internalName As String
+    Dim _cdDate As Date
+
+    Property CdDate() As Date
+        Get
+            Return _cdDate
+        End Get
+        Set(ByVal Value As Date)
+            _cdDate = Value
+        End Set
+    End Property
+
+    Function File() As Boolean Implements LegislativeDocument.File
+
+        ' InternalName is stored uppercased, so the extensions compare as .HTM, .PDF and .DOC.
+        Dim extension As String = Right(_internalName, 4)
+        Dim oldFileName As String
+        Dim returnVal As Boolean
+
+        'Handle htm/pdf
+        If extension = ".HTM" Or _
+                extension = ".PDF" Then
+            Dim wv As New WebVault
+            Dim cds As New DailyCdSenate(_cdDate)
+            Try
+                returnVal = wv.AddFile(_internalName)
+                ' Senate users (UserChamber "S") also file to DailyCdSenate for CdDate.
+                If UserChamber = "S" Then returnVal = cds.AddFile(_internalName)
+                ' The temp copy is deleted only after filing succeeds, so a failure leaves it in
+                ' TempCopyArea.
+                My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            Catch Excep As Exception
+                Throw New InfoSystemException("ProposedDraftObj.File: error filing " & _internalName & ". " & Excep.Message)
+            End Try
+            Return returnVal
+        End If
+
+        If extension <> ".DOC" Then _
+            Throw New InfoSystemException("ProposedDraftObj.File: cannot file " & _internalName & ", needs to have .doc extension.")
+
+        ' For example, "HB 12 DRAFT.DOC" becomes "HB 12 DRAFT" and then "HB_12_DRAFT_"; the
+        ' outputs are expected at that base plus .htm and .pdf.
+        oldFileName = Left(_internalName, Len(_internalName) - 4)
+        oldFileName = Replace(oldFileName, " ", "_") & "_"
+
+        ' Create Word
+
+        Dim WordApp As New Microsoft.Office.Interop.Word.Application
+
+        Try
+            WordApp.Visible = False
+
+            ' Open document
+            WordApp.Documents.Open(TempCopyArea & _internalName, False, False, False, "", "", False, "", "", _
+                Microsoft.Office.Interop.Word.WdOpenFormat.wdOpenFormatAuto)
+
+            ' Save complete document in HTML
+
+            WordApp.ActiveDocument.SaveAs(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
+            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & oldFileName, _
+                Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+
+
+        Catch Excep As Exception
+            Throw New InfoSystemException("ProposedDraftObj.File: Word error with " & _internalName & ": " & Excep.Message)
+
+        Finally
+            ' Runs even after an error, so the hidden Word instance is shut down; Close(False)
+            ' discards any changes.
+            WordApp.Documents.Close(False)
+            WordApp.Quit()
+
+        End Try
+
+
+        ' File wv,eclipsevault etc
+        Try
+
+            Dim vault As New EclipseVault
+            ' The .doc source goes to EclipseVault, and the converted files go to WebVault.
+            returnVal = vault.AddFile(_internalName)
+
+            Dim wv_web As New WebVault
+            returnVal = wv_web.AddFile(oldFileName & ".pdf")
+            returnVal = wv_web.AddFile(oldFileName & ".htm")
+
+            If UserChamber = "S" Then
+                Dim dcs As New DailyCdSenate(_cdDate)
+                returnVal = dcs.AddFile(oldFileName & ".pdf")
+                returnVal = dcs.AddFile(oldFileName & ".htm")
+            End If
+            ' The temp files are deleted only after every AddFile call has returned, so a filing
+            ' error leaves all three in place.
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".pdf")
+        Catch Excep As Exception
+            Throw New InfoSystemException("ProposedDraftObj.File: error filing " & _internalName & ". " & Excep.Message)
+
+        End Try
+
+
+        ' Reflects only the last AddFile call made.
+        Return returnVal
+
+
+    End Function
+
+    Property InternalName() As String Implements LegislativeDocument.InternalName
+        Get
+            Return _internalName
+        End Get
+        Set(ByVal Value As String)
+            ' Only names that GetDocType classifies as ProposedDraft are accepted; the uppercase
+            ' form is what File relies on.
+            Dim type As String = GetDocType(Value)
+            If type <> "ProposedDraft" Then _
+                Throw New InfoSystemException("ProposedDraftObj.InternalName: this filename is not supported - " & Value)
+            _internalName = UCase(Value)
+        End Set
+    End Property
+
+    Function SendMail() As Boolean Implements LegislativeDocument.SendMail
+        Throw New InfoSystemException("ProposedDraftObj.SendMail: this method is currently not supported.")
+
+    End Function
+
+End Class

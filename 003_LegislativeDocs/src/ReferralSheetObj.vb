@@ -1,0 +1,130 @@
+Imports System.IO
+
+Imports EclipseShared
+Imports EclipseShared.SharedStuff
+
+Imports FileVault
+
+''' <summary>
+''' A House or Senate referral sheet. A .doc is converted to HTML and PDF and then filed; a ready
+''' .htm or .pdf is filed as it is.
+''' </summary>
+Public Class ReferralSheetObj
+    Implements LegislativeDocument
+
+    Dim _internalName As String
+
+    Function File() As Boolean Implements LegislativeDocument.File
+
+        ' InternalName is stored uppercased, so the extensions compare as .HTM, .PDF and .DOC.
+        Dim extension As String = Right(_internalName, 4)
+        Dim oldFileName As String
+        Dim returnVal As Boolean
+
+        'Handle htm/pdf
+        If extension = ".HTM" Or _
+                extension = ".PDF" Then
+            ' A ready .htm or .pdf goes to WebVault only, with no chamber-specific copy.
+            Dim wv As New WebVault
+            Try
+                returnVal = wv.AddFile(_internalName)
+                ' Deleted only after WebVault accepts the file, so a failure leaves the temp copy
+                ' in place.
+                My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            Catch Excep As Exception
+                Throw New InfoSystemException("ReferalSheetObj.File: error filing " & _internalName & ". " & Excep.Message)
+            End Try
+            Return returnVal
+        End If
+
+        If extension <> ".DOC" Then _
+            Throw New InfoSystemException("ReferralSheetObj.File: cannot file " & _internalName & ", needs to have .doc extension.")
+
+        ' For example, "RS 5 SENATE.DOC" becomes "RS_5_SENATE_"; Word writes .htm and .pdf next to
+        ' it.
+        oldFileName = Left(_internalName, Len(_internalName) - 4)
+        oldFileName = Replace(oldFileName, " ", "_") & "_"
+
+        ' Create Word
+
+        Dim WordApp As New Microsoft.Office.Interop.Word.Application
+
+        Try
+            WordApp.Visible = False
+
+            ' Open document
+            WordApp.Documents.Open(TempCopyArea & _internalName, False, False, False, "", "", False, "", "", _
+                Microsoft.Office.Interop.Word.WdOpenFormat.wdOpenFormatAuto)
+
+            ' Save complete document in HTML
+
+            WordApp.ActiveDocument.SaveAs(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
+
+            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+
+
+        Catch Excep As Exception
+            Throw New InfoSystemException("ReferralSheetObj.File: Word error with " & _internalName & ": " & Excep.Message)
+
+        Finally
+            ' Runs even after an error, so no hidden Word instance is left running; changes are
+            ' discarded.
+            WordApp.Documents.Close(False)
+            WordApp.Quit()
+
+        End Try
+
+        ' File wv,eclipsevault etc
+        Try
+
+            Dim vault As New EclipseVault
+            ' The .doc source goes to EclipseVault and DraftingVault, and the converted files go
+            ' to WebVault.
+            returnVal = vault.AddFile(_internalName)
+
+            Dim dvault As New DraftingVault
+            returnVal = dvault.AddFile(_internalName)
+
+            Dim wv_web As New WebVault
+            returnVal = wv_web.AddFile(oldFileName & ".pdf")
+            returnVal = wv_web.AddFile(oldFileName & ".htm")
+
+            ' Reached only when every AddFile call returned without error; otherwise the temp
+            ' files stay.
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".pdf")
+
+        Catch Excep As Exception
+            Throw New InfoSystemException("ReferralSheetObj.File: error filing " & _internalName & ". " & Excep.Message)
+
+        End Try
+
+
+        ' Reflects only the last AddFile call made.
+        Return returnVal
+
+
+    End Function
+
+
+    Property InternalName() As String Implements LegislativeDocument.InternalName
+        Get
+            Return _internalName
+        End Get
+        Set(ByVal Value As String)
+            Dim type As String = GetDocType(Value)
+            ' Both House and Senate referral sheets are accepted.
+            If type <> "ReferralSheetSenate" _
+                And type <> "ReferralSheetHouse" _
+                Then Throw New InfoSystemException("ReferralSheetObj.InternalName: this filename is not supported - " & Value)
+            _internalName = UCase(Value)
+        End Set
+    End Property
+
+    Function SendMail() As Boolean Implements LegislativeDocument.SendMail
+        Throw New InfoSystemException("ReferralSheetObj.SendMail: this method is currently not supported.")
+
+    End Function
+
+End Class
