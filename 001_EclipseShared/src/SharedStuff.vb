@@ -110,6 +110,18 @@ Public Enum NoticeRptType As Integer
     InConfForLegislator = 3
 End Enum
 
+Public Enum RptTimeframe As Integer
+    Session
+    All
+End Enum
+
+Public Enum Timeframe As Integer
+    Future
+    Past
+    Today
+    CustomDate
+End Enum
+
 Public Class SharedStuff
 
     ''' <summary>
@@ -124,20 +136,20 @@ Public Class SharedStuff
     Public Shared BillTypes As String() = {"HB", "HR", "HCR", "SB", "SR", "SCR", "GM", "JC", "DC", "MC"}
 
 
-    Public Shared WebConnString As String = "Data Source=10.210.128.113;Initial Catalog=Eclipse;Integrated Security=False;User ID=reports;Password="
-    Public Shared TestReportsConnString As String = "Data Source=10.210.128.113;Initial Catalog=Eclipse;Integrated Security=False;User ID=reports;Password="
-    Public Shared TestClerksConnString As String = "Data Source=10.210.128.113;Initial Catalog=Eclipse;Integrated Security=False;User ID=reports;Password="
+    Public Shared WebConnString As String = Configuration.ConfigurationManager.AppSettings("WebConnString")
+    Public Shared TestReportsConnString As String = Configuration.ConfigurationManager.AppSettings("TestReportsConnString")
+    Public Shared TestClerksConnString As String = Configuration.ConfigurationManager.AppSettings("TestClerksConnString")
 
-    Public Shared ReportsConnString As String = "Data Source=10.210.128.113;Initial Catalog=Eclipse;Integrated Security=False;User ID=reports;Password="
-    Public Shared ClerksConnString As String = "Data Source=10.210.128.113;Initial Catalog=Eclipse;Integrated Security=False;User ID=reports;Password="
+    Public Shared ReportsConnString As String = Configuration.ConfigurationManager.AppSettings("ReportsConnString")
+    Public Shared ClerksConnString As String = Configuration.ConfigurationManager.AppSettings("ClerksConnString")
 
-    Public Shared TempCopyArea As String = "\\profile\Senate\SDS\TempCopyArea\"
+    Public Shared TempCopyArea As String = Configuration.ConfigurationManager.AppSettings("TempCopyArea")
     Public Shared WebsiteLink As String = "http://www.legislature.example/"
     Public Shared StatusLink As String = "lists/getstatus2.asp?billno="
     Public Shared SessionLink As String = "session2009/"
     Public Shared HearingLink As String = "hearingnotices/"
-    Public Shared Web2Path As String = "\\10.210.0.45\"
-    Public Shared Web1Path As String = "\\10.210.0.43\"
+    Public Shared Web2Path As String = Configuration.ConfigurationManager.AppSettings("Web2Path")
+    Public Shared Web1Path As String = Configuration.ConfigurationManager.AppSettings("Web1Path")
     Public Shared SessionPath As String = "session2009\"
     Public Shared RssPath As String = "rss\"
 

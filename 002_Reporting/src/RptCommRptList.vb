@@ -205,7 +205,7 @@ Public Class RptCommRptList
                 restrictions.Add("Table_CommRpt.by_chamber='H'")
             Case Chamber.Senate
                 restrictions.Add("Table_CommRpt.by_chamber='S'")
-            Case Chamber.Both, Chamber.Neither
+            Case Chamber.Both, Chamber.None
             Case Else
                 Throw New InfoSystemException("RptCommRptList.RptNumToMeasureId: RptChamber not set.")
         End Select

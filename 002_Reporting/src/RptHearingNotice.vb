@@ -83,8 +83,8 @@ Public Class RptHearingNotice
         Dim commIndex As Integer = 0
 
         ' None is treated as Standard, so the heading and query below always have a concrete type.
-        If _rptType = NoticeRptType.None Then
-            _rptType = NoticeRptType.Standard
+        If _rptType = 0 Then
+            _rptType = NoticeRptType.Website
         End If
 
         restrictions = New ArrayList
@@ -130,7 +130,7 @@ Public Class RptHearingNotice
             cmd.Parameters.AddWithValue("@measureNumber", NumberSplit(_measureNotices))
         End If
 
-        If _rptType = NoticeRptType.Standard Then
+        If _rptType = NoticeRptType.Website Then
             ' An empty committee list leaves committees unfiltered.
             If _commNotices.Count = 0 Then
                 _reportHeading &= " in all committees"
@@ -153,7 +153,7 @@ Public Class RptHearingNotice
                 sqlRestriction = Left(sqlRestriction, Len(sqlRestriction) - 3)
                 restrictions.Add("(" & sqlRestriction & ")")
             End If
-        ElseIf _rptType = NoticeRptType.Conference Then
+        ElseIf _rptType = NoticeRptType.InConfReferredTo Then
             _reportHeading &= " referred to "
             restrictions.Add("table_hearingnotice.conf = 1")
             sqlRestriction = ""
@@ -195,19 +195,19 @@ Public Class RptHearingNotice
         sql = ""
         ' Every query type orders rows by measure type and then number.
         Select Case _rptType
-            Case NoticeRptType.Standard
+            Case NoticeRptType.Website
                 sql = "Select vw_measure.*, Table_HearingNotice.timedate, Table_HearingNotice.room, Table_HearingItems.comm, " & _
                     "Table_HearingNotice.filename, Table_HearingItems.hse_drafthear, Table_HearingItems.sen_drafthear, Table_HearingItems.conf_drafthear " & _
                     "FROM Table_HearingItems JOIN Table_HearingNotice on Table_HearingItems.notice_key = Table_HearingNotice.notice_key " & _
                     "JOIN vw_Measure ON vw_Measure.p_key = Table_HearingItems.p_key" & sqlRestriction & "ORDER BY vw_measure.type, vw_measure.number"
-            Case NoticeRptType.ConfCommMembers
+            Case NoticeRptType.InConfForLegislator
                 sql = "select vw_measure.*, table_hearingitems.p_key, table_hearingitems.hearitem_key, " & _
                         " table_hearingnotice.timedate, table_hearingnotice.room, table_hearingnotice.filename, Table_ConfComm.chair_member " & _
                         "from table_confcomm join table_legislators on table_legislators.leg_key = table_confcomm.leg_key " & _
                         "join table_hearingitems on table_hearingitems.p_key=table_confcomm.p_key " & _
                         "join table_hearingnotice on table_hearingnotice.notice_key = table_hearingitems.notice_key " & _
                         "join vw_measure on vw_measure.p_key = table_confcomm.p_key" & sqlRestriction & "ORDER BY vw_measure.type, vw_measure.number"
-            Case NoticeRptType.Conference
+            Case NoticeRptType.InConfReferredTo
                 sql = "select vw_measure.*, table_hearingitems.p_key, Table_HearingItems.comm, table_hearingitems.hearitem_key, " & _
                         "table_hearingnotice.timedate, table_hearingnotice.room, table_hearingnotice.filename from table_hearingitems " & _
                         "join vw_measure on vw_measure.p_key = table_hearingitems.p_key " & _

@@ -281,7 +281,7 @@ Public Class Webreports
     Public Function ConferenceCommitteeReport() As DataSet
 
         Dim theRpt As New RptCommRptList
-        theRpt.RptType = CommRptListType.ConfCommittee
+        theRpt.RptType = CommRptListType.Conference
         theRpt.RptOnBills = True
         theRpt.RptOnResos = False
         ConferenceCommitteeReport = theRpt.Generate
@@ -298,7 +298,7 @@ Public Class Webreports
                 theRpt.RptTimeframe = RptTimeframe.All
             Case "current"
 
-                theRpt.RptTimeframe = RptTimeframe.Current
+                theRpt.RptTimeframe = RptTimeframe.Session
         End Select
 
         theRpt.RptChamber = chamber

@@ -11,7 +11,7 @@ Public Class BillInfoVault
 
     End Sub
 
-    Public Overloads Function AddFile(ByRef FileName As String) As Boolean
+    Public Overrides Function AddFile(ByRef FileName As String) As Boolean
 
         Dim ExtensionType As String
         Dim sourcePath As String
@@ -45,7 +45,7 @@ Public Class BillInfoVault
         Return True
     End Function
 
-    Public Overloads Function DeleteFile(ByRef FileName As String) As Boolean
+    Public Overrides Function DeleteFile(ByRef FileName As String) As Boolean
 
         Dim ExtensionType As String
         Dim sourcePath As String

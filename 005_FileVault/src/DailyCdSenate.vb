@@ -27,7 +27,7 @@ Public Class DailyCdSenate : Inherits FileVault
     End Sub
 
     ' get a measure or committee report file path from IntelliPad server
-    Public Function AddFile(ByRef FileName As String) As Boolean
+    Public Overrides Function AddFile(ByRef FileName As String) As Boolean
 
         Dim file_ext As String
         ' Upper-casing makes the check case-insensitive. A name shorter than four characters is
@@ -66,7 +66,7 @@ Public Class DailyCdSenate : Inherits FileVault
         Return True
     End Function
 
-    Public Function DeleteFile(ByRef FileName As String) As Boolean
+    Public Overrides Function DeleteFile(ByRef FileName As String) As Boolean
 
         Dim file_ext As String
         file_ext = UCase(Right(FileName, 4))

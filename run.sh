@@ -1,0 +1,54 @@
+#!/bin/bash
+# One command for this project: ./run.sh test | site | example | start | stop (README.md).
+set -e
+cd "$(dirname "$0")"
+export LANG=en_US.UTF-8 MONO_IOMAP=all
+ROOT=$PWD RUN=/tmp/eclipse-run PGBIN=/usr/lib/postgresql/15/bin
+PSQL="$PGBIN/psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -p 5433 -U postgres"
+
+start_db() {   # PostgreSQL on 127.0.0.1:5433, database eclipse made anew from db/
+    mkdir -p $RUN && chmod 777 $RUN
+    [ -d $RUN/pg ] || runuser -u postgres -- $PGBIN/initdb -D $RUN/pg -A trust -E UTF8 --no-locale >/dev/null
+    runuser -u postgres -- $PGBIN/pg_ctl status -D $RUN/pg >/dev/null ||
+        runuser -u postgres -- $PGBIN/pg_ctl -D $RUN/pg -l $RUN/pg.log -w \
+            -o "-p 5433 -k $RUN -c listen_addresses=127.0.0.1" start >/dev/null
+    $PSQL -d postgres -c "DROP DATABASE IF EXISTS eclipse" -c "CREATE DATABASE eclipse"
+    $PSQL -d postgres -c "DO \$\$BEGIN CREATE ROLE eclipse LOGIN PASSWORD 'eclipse'; EXCEPTION WHEN duplicate_object THEN END\$\$"
+    $PSQL -d eclipse -c "ALTER DATABASE eclipse OWNER TO eclipse"
+    for f in $(ls db/*.sql 2>/dev/null); do $PSQL -d eclipse -U eclipse -f $f; done
+}
+
+start() {     # the database, the SQL Server stand-in on 127.0.0.1:14330 and a mail server on :2525
+    start_db
+    mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe 14330 >$RUN/sqlserver.log 2>&1 &
+    echo $! >$RUN/sqlserver.pid
+    rm -rf $RUN/mail
+    python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox $RUN/mail >$RUN/smtp.log 2>&1 &
+    echo $! >$RUN/smtp.pid
+    for port in 14330 2525; do
+        for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
+    done
+}
+
+stop() {
+    for p in sqlserver smtp; do [ -f $RUN/$p.pid ] && kill $(cat $RUN/$p.pid) 2>/dev/null; rm -f $RUN/$p.pid; done
+    runuser -u postgres -- $PGBIN/pg_ctl -D $RUN/pg -m fast stop >/dev/null 2>&1 || true
+}
+
+build() { dotnet build Program.sln -nologo -v q -clp:NoSummary; }
+
+run_tests() {
+    mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe \
+        tests/bin/Debug/net48/Tests.dll "$@" | tee $RUN/tests.log
+    # the runner's summary as one line: N passed, N failed
+    grep -oP 'Total: \d+, Errors: \d+, Failed: \d+, Skipped: \d+' $RUN/tests.log |
+        awk -F'[ ,]+' '{print $2-$4-$6-$8 " passed, " $4+$6 " failed"}'
+    ! grep -qP 'Total: \d+, Errors: [1-9]|Failed: [1-9]|Total: 0,' $RUN/tests.log
+}
+
+case "$1" in
+    test) build; start; trap stop EXIT; shift; run_tests "$@" ;;
+    start) start ;;
+    stop) stop ;;
+    *) echo "usage: $0 test|site|example|start|stop"; exit 2 ;;
+esac
