@@ -47,7 +47,7 @@ run_tests() {
 }
 
 case "$1" in
-    test) build; start; trap stop EXIT; shift; run_tests "$@" ;;
+    test) exec 9>/tmp/eclipse-run.lock; flock 9; build; start; trap stop EXIT; shift; run_tests "$@" ;;
     start) start ;;
     stop) stop ;;
     *) echo "usage: $0 test|site|example|start|stop"; exit 2 ;;
