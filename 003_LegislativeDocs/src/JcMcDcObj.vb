@@ -193,8 +193,65 @@ Public Class JcMcDcObj
     End Property
 
 
+    ''' <summary>
+    ''' Files a JC, MC or DC document from TempCopyArea. A ready .htm or .pdf goes to WebVault (a
+    ''' .pdf also to BillInfoVault); a .doc is converted by Word to .htm and .pdf, and the .doc goes
+    ''' to EclipseVault, the .pdf and .htm to WebVault, the .pdf and .doc to BillInfoVault.
+    ''' </summary>
     Public Overridable Function File() As Boolean Implements LegislativeDocument.File
+        ' InternalName keeps the name as given, so the extension is compared upper-cased.
+        Dim extension As String = UCase(Right(_internalName, 4))
+        Dim outputFilename As String
 
+        If extension = ".HTM" Or extension = ".PDF" Then
+            Try
+                Dim myWebVault As New FileVault.WebVault
+                File = myWebVault.AddFile(_internalName)
+                If extension = ".PDF" Then
+                    Dim billInfoVault As New FileVault.BillInfoVault
+                    File = billInfoVault.AddFile(_internalName)
+                End If
+                My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            Catch ex As Exception
+                Throw New EclipseShared.InfoSystemException("JcMcDcObj.File: error filing " & _internalName & ". " & ex.Message)
+            End Try
+            Return File
+        End If
+
+        If extension <> ".DOC" Then _
+            Throw New EclipseShared.InfoSystemException("JcMcDcObj.File: cannot file " & _internalName & ", needs to have .doc extension.")
+
+        ' "JC5.DOC" gives "JC5_"; Word's output is filed as that base plus ".htm" and ".pdf".
+        outputFilename = Replace(Left(_internalName, Len(_internalName) - 4), " ", "_") & "_"
+        Dim wordApp As New Microsoft.Office.Interop.Word.Application
+        Try
+            wordApp.Visible = False
+            wordApp.Documents.Open(TempCopyArea & _internalName)
+            wordApp.ActiveDocument.SaveAs(TempCopyArea & outputFilename, _wdFormatFilteredHTML)
+            wordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+        Catch ex As Exception
+            Throw New EclipseShared.InfoSystemException("JcMcDcObj.File: Word error with " & _internalName & ": " & ex.Message)
+        Finally
+            wordApp.Documents.Close(False)
+            wordApp.Quit()
+        End Try
+
+        Try
+            Dim eclipseVault As New FileVault.EclipseVault
+            File = eclipseVault.AddFile(_internalName)
+            Dim myWebVault As New FileVault.WebVault
+            File = myWebVault.AddFile(outputFilename & ".pdf")
+            File = myWebVault.AddFile(outputFilename & ".htm")
+            Dim billInfoVault As New FileVault.BillInfoVault
+            File = billInfoVault.AddFile(outputFilename & ".pdf")
+            File = billInfoVault.AddFile(_internalName)
+            ' The temp copies are deleted only after every store accepts its file.
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".pdf")
+        Catch ex As Exception
+            Throw New EclipseShared.InfoSystemException("JcMcDcObj.File: error filing " & _internalName & ". " & ex.Message)
+        End Try
     End Function
 
     Public Property InternalName() As String Implements LegislativeDocument.InternalName
@@ -580,7 +637,28 @@ Public Class JcMcDcObj
             "UPDATE Table_Measure SET "
 
         UpdateCommandString = UpdateCommandString & _
+            "type=@_billtype, number=@_number, measure_title=@_measureTitle, report_title=@_reportTitle, " & _
+            "description=@_description, s_special=@_sSpecial, h_special=@_hSpecial, action_title=@_actionTitle "
+
+        UpdateCommandString = UpdateCommandString & _
             "WHERE p_key=" & _measureID.ToString
+
+        Dim connection As New SqlConnection(EclipseShared.SharedStuff.TestClerksConnString)
+        Dim command As SqlCommand = New SqlCommand(UpdateCommandString, connection)
+        command.Parameters.AddWithValue("@_billtype", _billType)
+        command.Parameters.AddWithValue("@_number", _number.ToString)
+        command.Parameters.AddWithValue("@_measureTitle", _measureTitle)
+        command.Parameters.AddWithValue("@_reportTitle", _reportTitle)
+        command.Parameters.AddWithValue("@_description", _description)
+        command.Parameters.AddWithValue("@_sSpecial", _sSpecial)
+        command.Parameters.AddWithValue("@_hSpecial", _hSpecial)
+        command.Parameters.AddWithValue("@_actionTitle", _actionTitle)
+        Try
+            connection.Open()
+            UpdateMeasure = command.ExecuteNonQuery > 0
+        Finally
+            connection.Close()
+        End Try
 
     End Function
 
