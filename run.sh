@@ -64,6 +64,19 @@ stop() {
     runuser -u postgres -- $PGBIN/pg_ctl -D $RUN/pg -m fast stop >/dev/null 2>&1 || true
 }
 
+example() {   # writes $1 into the example's TempCopyArea and files it through examples/FileDocument
+    E=/tmp/eclipse-example
+    rm -rf $E && mkdir -p $E/TempCopyArea $E/docushare $E/billinfo $E/dailycd $E/drafting
+    for f in bills CommReports hearingnotices ActionSheets OrderOfTheDay Referrals Attendance FloorActions testimony rss; do
+        mkdir -p $E/web1/session2009/$f $E/web2/session2009/$f
+    done
+    echo "$1, filed by the example on $(date)" >"$E/TempCopyArea/$1"
+    $PSQL -d eclipse -U eclipse -c "INSERT INTO Table_DocushareCollection (Title, HandleNum) VALUES ('Gms and JCs', 'Collection-1'),
+        ('Senate Action Sheets', 'Collection-2'), ('House Action Sheets', 'Collection-3'), ('Senate Order of the Day', 'Collection-4'),
+        ('House Order of the Day', 'Collection-5'), ('House Referral Sheets', 'Collection-6')"
+    mono examples/FileDocument/bin/Debug/net48/FileDocument.exe "$1"
+}
+
 build() { dotnet build Program.sln -nologo -v q -clp:NoSummary; }
 
 run_tests() {
@@ -80,6 +93,7 @@ case "$1" in
     test) exec 9>/tmp/eclipse-run.lock; flock 9; build; trap stop EXIT; start 9>&-; start_site 9>&-; shift; run_tests "$@" ;;
     site) exec 9>/tmp/eclipse-run.lock; flock 9; build; trap stop EXIT; start 9>&-; start_site 9>&-
         echo "http://127.0.0.1:8080/Reports/measure_indiv.aspx?billtype=SB&billnumber=12 (Ctrl-C stops)"; wait ;;
+    example) exec 9>/tmp/eclipse-run.lock; flock 9; build; trap stop EXIT; start 9>&-; example "${2:-JC3.DOC}" ;;
     start) start ;;
     stop) stop ;;
     *) echo "usage: $0 test|site|example|start|stop"; exit 2 ;;

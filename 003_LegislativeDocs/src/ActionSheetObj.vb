@@ -95,9 +95,8 @@ Public Class ActionSheetObj
         Dim subj As String = Nothing
         Dim body As String = Nothing
         Try
-            Dim smtp As New System.Net.Mail.SmtpClient("10.210.128.108")
+            Dim smtp As New System.Net.Mail.SmtpClient()
             smtp.Credentials = New System.Net.NetworkCredential("mailinglist", "<smtp-password>")
-            smtp.ServicePoint.MaxIdleTime = 1000
             Select Case GetDocType(_internalName)
                 Case "ActionSheetSenate"
                     message.To.Add("recipient1@legislature.example")

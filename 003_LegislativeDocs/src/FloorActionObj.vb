@@ -64,9 +64,8 @@ Partial Public Class FloorActionObj
     Function SendMail() As Boolean Implements LegislativeDocument.SendMail
         Dim message As New System.Net.Mail.MailMessage
         Try
-            Dim smtp As New System.Net.Mail.SmtpClient("10.210.128.108")
+            Dim smtp As New System.Net.Mail.SmtpClient()
             smtp.Credentials = New System.Net.NetworkCredential("mailinglist", "<smtp-password>")
-            smtp.ServicePoint.MaxIdleTime = 1000
             message.From = New System.Net.Mail.MailAddress("senateclerk@legislature.example")
             message.To.Add("webmaster@legislature.example")
             message.Subject = _title
