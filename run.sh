@@ -66,10 +66,7 @@ stop() {
 
 example() {   # writes $1 into the example's TempCopyArea and files it through examples/FileDocument
     E=/tmp/eclipse-example
-    rm -rf $E && mkdir -p $E/TempCopyArea $E/docushare $E/billinfo $E/dailycd $E/drafting
-    for f in bills CommReports hearingnotices ActionSheets OrderOfTheDay Referrals Attendance FloorActions testimony rss; do
-        mkdir -p $E/web1/session2009/$f $E/web2/session2009/$f
-    done
+    rm -rf $E && mkdir -p $E/TempCopyArea
     echo "$1, filed by the example on $(date)" >"$E/TempCopyArea/$1"
     $PSQL -d eclipse -U eclipse -c "INSERT INTO Table_DocushareCollection (Title, HandleNum) VALUES ('Gms and JCs', 'Collection-1'),
         ('Senate Action Sheets', 'Collection-2'), ('House Action Sheets', 'Collection-3'), ('Senate Order of the Day', 'Collection-4'),

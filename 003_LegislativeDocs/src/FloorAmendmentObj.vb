@@ -21,14 +21,12 @@ Public Class FloorAmendmentObj
         extension = Right(_internalName, 4)
         If extension = ".HTM" Or extension = ".PDF" Then
             Dim myWebVault As New FileVault.WebVault
-            Dim myVault As New FileVault.EclipseVault
             ' DailyCdSenate is built from CdDate, so set CdDate before File; an unset one passes
             ' the default Date value. It is built for every chamber but used only when UserChamber
             ' is "S".
             Dim myCDVault As New FileVault.DailyCdSenate(_cdDate)
             Try
                 File = myWebVault.AddFile(_internalName)
-                File = myVault.AddFile(_internalName)
 
                 If EclipseShared.SharedStuff.UserChamber = "S" Then
                     File = myCDVault.AddFile(_internalName)
@@ -39,7 +37,7 @@ Public Class FloorAmendmentObj
                 Throw New EclipseShared.InfoSystemException("FloorAmendmentObj.File: error filing " & _internalName & ". " & ex.Message)
             End Try
             ' Returns the result of the last AddFile that ran: the daily CD store for Senate
-            ' users, otherwise EclipseVault.
+            ' users, otherwise WebVault.
             Return File
         ElseIf extension = ".DOC" Then
             Dim OutputFilename As String

@@ -314,7 +314,7 @@ Public Class DailyCdSenate : Inherits FileVault
                         committee_report = Left(committee_report, InStr(committee_report, "_") - 1)
                         s = Left(MyFile, Len(MyFile) - 3) & "htm"
                         ' check if file with the same name but htm extension exists
-                        w = target & "committeereports\" & s
+                        w = target & "CommitteeReports\" & s
                         bExists = My.Computer.FileSystem.FileExists(w)
                         If bExists Then
                             ' add link to html file of committee report 
@@ -397,7 +397,7 @@ Public Class DailyCdSenate : Inherits FileVault
 
                         s = Left(MyFile, Len(MyFile) - 3) & "htm"
 
-                        w = target & "measures\" & s
+                        w = target & "Measures\" & s
                         bExists = My.Computer.FileSystem.FileExists(w)
                         If bExists Then
                             If doc_type = "ProposedDraft" Then

@@ -236,9 +236,9 @@ Public Class DraftingVault
             Case "HearingNoticeOther"
                 ' if user chamber is not listed (that is, the chamber of the user of this program is unknown)
                 If EclipseShared.SharedStuff.UserChamber = "H" Then
-                    Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingNotice") & filename
+                    Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingNotices") & filename
                 Else
-                    Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingNotice") & filename
+                    Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingNotices") & filename
                 End If
             Case "ReferralSheetHouse"
                 Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingReferrals") & filename
