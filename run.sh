@@ -82,7 +82,7 @@ run_tests() {
     # the runner's summary as one line: N passed, N failed
     grep -oP 'Total: \d+, Errors: \d+, Failed: \d+, Skipped: \d+' $RUN/tests.log |
         awk -F'[ ,]+' '{print $2-$4-$6-$8 " passed, " $4+$6 " failed"}'
-    ! grep -qP 'Total: \d+, Errors: [1-9]|Failed: [1-9]|Total: 0,' $RUN/tests.log
+    ! grep -qP 'Total: \d+, Errors: [1-9]|Failed: [1-9]|Total: 0\b' $RUN/tests.log
 }
 
 case "$1" in
