@@ -14,9 +14,9 @@ Partial Class Reports_measure_indiv
             ' CInt throws on a missing or non-numeric billnumber, and the Catch below turns that
             ' into the not-found titles.
             JcMcDcObj.Number = CInt(Request.QueryString("billnumber"))
-            ' If Exists throws, the title lines below are skipped and the Catch text is shown
-            ' instead.
-            JcMcDcObj.Exists()
+            ' If the measure is not found or Exists throws, the title lines below are skipped and
+            ' the Catch text is shown instead.
+            If Not JcMcDcObj.Exists() Then Throw New EclipseShared.InfoSystemException("measure_indiv: measure not found")
             ReportTitle.Text = JcMcDcObj.FullFilename
             ReportTitleFooter.Text = JcMcDcObj.FullFilename
         Catch
