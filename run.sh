@@ -11,7 +11,7 @@ start_db() {   # PostgreSQL on 127.0.0.1:5433, database eclipse made anew from d
     [ -d $RUN/pg ] || runuser -u postgres -- $PGBIN/initdb -D $RUN/pg -A trust -E UTF8 --no-locale >/dev/null
     runuser -u postgres -- $PGBIN/pg_ctl status -D $RUN/pg >/dev/null ||
         runuser -u postgres -- $PGBIN/pg_ctl -D $RUN/pg -l $RUN/pg.log -w \
-            -o "-p 5433 -k $RUN -c listen_addresses=127.0.0.1" start >/dev/null 9>&-
+            -o "-p 5433 -k $RUN -c listen_addresses=127.0.0.1" start >/dev/null
     $PSQL -d postgres -c "DROP DATABASE IF EXISTS eclipse" -c "CREATE DATABASE eclipse"
     $PSQL -d postgres -c "DO \$\$BEGIN CREATE ROLE eclipse LOGIN PASSWORD 'eclipse'; EXCEPTION WHEN duplicate_object THEN END\$\$"
     $PSQL -d eclipse -c "ALTER DATABASE eclipse OWNER TO eclipse"
@@ -20,10 +20,10 @@ start_db() {   # PostgreSQL on 127.0.0.1:5433, database eclipse made anew from d
 
 start() {     # the database, the SQL Server stand-in on 127.0.0.1:14330 and a mail server on :2525
     start_db
-    mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe 14330 >$RUN/sqlserver.log 2>&1 9>&- &
+    mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe 14330 >$RUN/sqlserver.log 2>&1 &
     echo $! >$RUN/sqlserver.pid
     rm -rf $RUN/mail
-    /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox $RUN/mail >$RUN/smtp.log 2>&1 9>&- &
+    /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox $RUN/mail >$RUN/smtp.log 2>&1 &
     echo $! >$RUN/smtp.pid
     for port in 14330 2525; do
         for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.2; done
