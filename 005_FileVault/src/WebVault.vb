@@ -24,8 +24,9 @@ Public Class WebVault
         End If
 
         Try
-            My.Computer.FileSystem.CopyFile(sourcePath, SharedStuff.Web1Path & SetWebPath(FileName) & FileName, overwrite)
-            My.Computer.FileSystem.CopyFile(sourcePath, SharedStuff.Web2Path & SetWebPath(FileName) & FileName, overwrite)
+            Dim webPath As String = SetWebPath(FileName) & FileName
+            My.Computer.FileSystem.CopyFile(sourcePath, SharedStuff.Web1Path & webPath, overwrite)
+            My.Computer.FileSystem.CopyFile(sourcePath, SharedStuff.Web2Path & webPath, overwrite)
         Catch TheException As Exception
             Throw New InfoSystemException("WebVault.AddFile: " & sourcePath & " copying error." & TheException.Message, TheException)
         End Try
@@ -35,8 +36,9 @@ Public Class WebVault
     Public Overrides Function DeleteFile(ByRef FileName As String) As Boolean
 
         Try
-            My.Computer.FileSystem.DeleteFile(SharedStuff.Web1Path & SetWebPath(FileName) & FileName)
-            My.Computer.FileSystem.DeleteFile(SharedStuff.Web2Path & SetWebPath(FileName) & FileName)
+            Dim webPath As String = SetWebPath(FileName) & FileName
+            My.Computer.FileSystem.DeleteFile(SharedStuff.Web1Path & webPath)
+            My.Computer.FileSystem.DeleteFile(SharedStuff.Web2Path & webPath)
         Catch TheException As Exception
             Throw New InfoSystemException("WebVault.DeleteFile: " & FileName & " deleting error." & TheException.Message, TheException)
         End Try

@@ -48,7 +48,7 @@ Namespace DSGATEWAYLib
             Dim folder As String = Path.Combine(DSITEMENUMLib.ItemObj.StoreRoot(), DSCollHandle)
             If Directory.Exists(folder) Then
                 For Each side As String In Directory.GetFiles(folder, "*.xml")
-                    Dim item As DSITEMENUMLib.ItemObj = DSITEMENUMLib.ItemObj.Load(Path.GetFileNameWithoutExtension(side))
+                    Dim item As DSITEMENUMLib.ItemObj = DSITEMENUMLib.ItemObj.FromSide(side)
                     If found.Count < DSMaxItems AndAlso item.Title.IndexOf(Title, StringComparison.OrdinalIgnoreCase) >= 0 Then
                         found.Add(item.Handle)
                     End If
@@ -142,9 +142,14 @@ Namespace DSITEMENUMLib
         Friend Shared Function Load(ItemHandle As String) As ItemObj
             Dim sides As String() = Directory.GetFiles(StoreRoot(), ItemHandle & ".xml", SearchOption.AllDirectories)
             If sides.Length = 0 Then Throw New FileNotFoundException("No DocuShare item " & ItemHandle)
-            Dim side As XElement = XElement.Load(sides(0))
+            Return FromSide(sides(0))
+        End Function
+
+        ''' <summary>Reads a stored item from its side file.</summary>
+        Friend Shared Function FromSide(SidePath As String) As ItemObj
+            Dim side As XElement = XElement.Load(SidePath)
             Dim item As New ItemObj
-            item.Handle = ItemHandle
+            item.Handle = side.Attribute("handle").Value
             item.Parent = side.Attribute("parent").Value
             item.Name = side.Element("name").Value
             item.Title = side.Element("title").Value
