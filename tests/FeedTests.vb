@@ -9,10 +9,11 @@ Public Class FeedTests
         TestData.Clean()
     End Sub
 
-    ''' <summary>The feed's text, which both web paths must hold alike.</summary>
+    ''' <summary>The feed's text, which both web paths must hold alike, as well-formed XML.</summary>
     Private Shared Function Feed(ByVal name As String) As String
         Dim text As String = File.ReadAllText(SharedStuff.Web1Path & "session2009/rss/" & name)
         Assert.Equal(text, File.ReadAllText(SharedStuff.Web2Path & "session2009/rss/" & name))
+        XDocument.Parse(text)
         Return text
     End Function
 
@@ -42,9 +43,9 @@ Public Class FeedTests
     Public Sub BroadcastFeedListsNewestFirst()
         Dim sql As String = "INSERT INTO Table_Broadcast (title, description, pubdate) VALUES (@p0, @p1, @p2) RETURNING broadcast_key"
         Dim older As Object = Exec(sql, "Floor session", "Day 1 on the floor", New Date(2026, 1, 5, 9, 0, 0))
-        Dim newer As Object = Exec(sql, "WAM hearing", "Budget hearing", New Date(2026, 1, 6, 9, 0, 0))
+        Dim newer As Object = Exec(sql, "WAM & FIN hearing", "Budget hearing", New Date(2026, 1, 6, 9, 0, 0))
         Assert.True(New BroadcastFeedGenerator().UpdateFeed())
-        InOrder(Feed("Broadcast.xml"), "<title>WAM hearing</title>", "<description><![CDATA[Budget hearing]]></description>",
+        InOrder(Feed("Broadcast.xml"), "<title>WAM &amp; FIN hearing</title>", "<description><![CDATA[Budget hearing]]></description>",
                 "<link>http://www.legislature.example/site1/info/bcast/bcast.asp</link>",
                 "<guid isPermaLink='false'>www.capitol.example_Bcast" & newer.ToString & "</guid>",
                 "<title>Floor session</title>", "_Bcast" & older.ToString & "</guid>")
@@ -52,14 +53,14 @@ Public Class FeedTests
 
     <Fact>
     Public Sub StatusFeedListsOneMeasuresLinesLatestFirst()
-        Dim key As Integer = AddMeasure("SB", 12, "Taxes", "Introduced", "Passed First Reading", "Referred to JUD")
+        Dim key As Integer = AddMeasure("SB", 12, "Taxes", "Introduced", "Passed First Reading", "Referred to JUD & WAM")
         AddMeasure("HB", 12, "Roads", "Introduced in House")
         Exec("UPDATE table_Status SET entered_by = 'C' WHERE p_key = @p0 AND sortorder = 1", key)
         Assert.True(New StatusFeedGenerator("sb", 12).UpdateFeed())
         Dim text As String = Feed("SB12.xml")
         InOrder(text, "<title>SB12 Status Feed</title>",
                 "<link>http://www.legislature.example/session2009/lists/getstatus2.asp?billno=SB12</link>",
-                "<title>1/22/26 SB12: Referred to JUD</title>", "<description>1/22/26 SB12: Senate Status Update</description>",
+                "<title>1/22/26 SB12: Referred to JUD &amp; WAM</title>", "<description>1/22/26 SB12: Senate Status Update</description>",
                 "<title>1/21/26 SB12: Passed First Reading</title>", "<description>1/21/26 SB12: House Status Update</description>",
                 "<description>1/20/26 SB12: Status Update</description>")
         Assert.DoesNotContain("Introduced in House", text)

@@ -151,6 +151,12 @@ Public Class FilingTests
         Exist(Setting("DailyCdPath") & "Day07/CommitteeReports/", "SB12_SPCR3_.htm", "SB12_SPCR3_.pdf")
         Exist(Setting("BillInfoPath") & "SB0012/", "SB12_SPCR3_.pdf", "SB12 SPCR3.DOC")
         TempIsEmpty()
+
+        AddMeasure("SB", 12, "Clean water")
+        Assert.True(New DailyCdSenate(CdDate).CreateDigest())
+        Assert.Contains("href='./committeereports/SB12_SPCR3_.htm'>SPCR3</a>", File.ReadAllText(Setting("DailyCdPath") & "Day07/DailyDigest.htm"))
+        Assert.True((New DraftingVault).DeleteFile("SB12 SPCR3.DOC"))
+        Assert.False(File.Exists(Setting("DraftingPath") & ThisYear & "Senate/CommRpts/SPCR3.DOC"))
     End Sub
 
     <Fact>

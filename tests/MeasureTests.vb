@@ -10,12 +10,12 @@ Public Class MeasureTests
     End Sub
 
     <Fact>
-    Public Sub FillDataSetFillsItsNamedTableOrLeavesItOut()
+    Public Sub FillDataSetFillsItsNamedTableOrThrows()
         TestData.AddMeasure("SB", 12, "Fish")
         Dim ds As DataSet = SharedStuff.FillDataSet(New SqlCommand("SELECT type, number FROM Table_Measure"), "Measures")
         Assert.Equal("SB", ds.Tables("Measures").Rows(0)("type"))
         Assert.Equal(12, ds.Tables("Measures").Rows(0)("number"))
-        Assert.False(SharedStuff.FillDataSet(New SqlCommand("SELECT nothing FROM nowhere"), "Measures").Tables.Contains("Measures"))
+        Assert.Throws(Of InfoSystemException)(Function() SharedStuff.FillDataSet(New SqlCommand("SELECT nothing FROM nowhere"), "Measures"))
     End Sub
 
     <Fact>
@@ -44,6 +44,12 @@ Public Class MeasureTests
         Assert.True(again.DeleteMeasure())
         Assert.False(New JcMcDcObj With {.BillType = "JC", .Number = 3}.Exists())
         Assert.False(again.UpdateMeasure())
+
+        ' Text left unset is stored as NULL.
+        Dim bare As New JcMcDcObj With {.BillType = "JC", .Number = 4}
+        Assert.True(bare.AddMeasure())
+        Assert.True(bare.UpdateMeasure())
+        Assert.Equal(DBNull.Value, bare.GetInfo().Tables("Info").Rows(0)("s_special"))
     End Sub
 
     <Fact>

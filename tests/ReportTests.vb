@@ -140,6 +140,8 @@ Public Class ReportTests
              sb12, Legislator("KIM"), hb7, Legislator("LEE"))
         Dim notices As New RptHearingNotice With {.RptType = NoticeRptType.InConfReferredTo, .CommNotice = New ArrayList From {"JUD"}}
         AssertNotices(notices, "Hearing notices for all House and Senate measures referred to JUD", "SB12")
+        notices.CommNotice = New ArrayList
+        AssertNotices(notices, "Hearing notices for all House and Senate measures referred to any committee", "HB7 SB12")
         notices = New RptHearingNotice With {.RptType = NoticeRptType.InConfForLegislator, .Legislator = "KIM"}
         AssertNotices(notices, "Hearing notices for all House and Senate measures for KIM", "SB12")
         Assert.Equal("1", Names(notices.Generate(), "Hearings", column:="chair_member"))

@@ -57,7 +57,8 @@ Public Class SiteTests
 
     ''' <summary>
     ''' Runs an export of a sortable grid (header LinkButtons) whose cells hold HyperLinks, as the
-    ''' report grids do, into a hand-made response, and returns what was written. Under Mono, making
+    ''' report grids do, and a last column of an ImageButton and a Label, into a hand-made response,
+    ''' and returns what was written. Under Mono, making
     ''' an HttpContext turns the process's configuration to System.Web's for good, so this runs in an
     ''' AppDomain of its own.
     ''' </summary>
@@ -80,6 +81,7 @@ Public Class SiteTests
                 table.Columns.Add(column)
                 gv.Columns.Add(New HyperLinkField With {.DataTextField = column, .HeaderText = column, .SortExpression = column})
             Next
+            gv.Columns.Add(New TemplateField With {.ItemTemplate = New ButtonAndLabel})
             table.Rows.Add("S", "B", "12", "Taxes, income", "WAM")
             table.Rows.Add("x", " H ", "B", "7", "JUD")
             gv.DataSource = table
@@ -91,18 +93,27 @@ Public Class SiteTests
         End Function
     End Class
 
+    Private Class ButtonAndLabel
+        Implements UI.ITemplate
+
+        Public Sub InstantiateIn(ByVal container As UI.Control) Implements UI.ITemplate.InstantiateIn
+            container.Controls.Add(New ImageButton)
+            container.Controls.Add(New Label With {.Text = "ok"})
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ExportCsvExpandsTheMeasureHeaderAndMergesMeasureNumbers()
         Dim nl As String = Environment.NewLine
         Assert.Equal("Chamber, Type, Number, Measure No., Measure Title, Report Title, Description, Committee, " & nl &
-                     "S B: 12, Taxes_ income, WAM, " & nl & "x, H B: 7, JUD, " & nl, Export(True))
+                     "S B: 12, Taxes_ income, WAM, ok, " & nl & "x, H B: 7, JUD, ok, " & nl, Export(True))
     End Sub
 
     <Fact>
     Public Sub ExportWritesTheSameCellsAsATable()
         Dim html As String = Export(False)
         Assert.Contains("<td>Measure No.</td><td>Measure Title</td><td>Report Title</td><td>Description</td><td>Committee</td>", html)
-        Assert.Contains("<td>S B: 12</td><td>Taxes, income</td><td>WAM</td>", html)
+        Assert.Contains("<td>S B: 12</td><td>Taxes, income</td><td>WAM</td><td>ok</td>", html)
     End Sub
 
 End Class

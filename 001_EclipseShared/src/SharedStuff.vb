@@ -168,12 +168,12 @@ Public Class SharedStuff
         Dim da As New SqlDataAdapter(cmd)
         Dim ds As New DataSet
 
-        ' Any error is caught here. The caller then gets a DataSet without the named table
-        ' instead of an exception.
+        ' An error reaches the caller as an InfoSystemException that names the table.
         Try
             conn.Open()
             da.Fill(ds, tableName)
         Catch ex As Exception
+            Throw New InfoSystemException("SharedStuff.FillDataSet: error filling " & tableName & ". " & ex.Message, ex)
         Finally
             ' Runs on both success and failure, so the connection is never left open.
             conn.Close()
@@ -348,6 +348,8 @@ Public Class SharedStuff
 
                 ' Some files have words after the number... let's deal with them.  #558
                 ' e.g., HB1.doc -> HB1, HCR1 FD.doc -> HCR1, SCR123 FINAL RVS.doc -> SCR123
+                ' A separator right after the prefix (SB_1234) is dropped first.
+                If Mid(strFileNoExt, intNumberCharsInPrefix + 1, 1) = " " Then strFileNoExt = Left(strFileNoExt, intNumberCharsInPrefix) & Mid(strFileNoExt, intNumberCharsInPrefix + 2)
                 i = InStr(1, strFileNoExt, " ", CompareMethod.Text)
 
                 If i > 0 Then

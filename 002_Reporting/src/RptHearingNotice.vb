@@ -153,6 +153,10 @@ Public Class RptHearingNotice
                 sqlRestriction = Left(sqlRestriction, Len(sqlRestriction) - 3)
                 restrictions.Add("(" & sqlRestriction & ")")
             End If
+        ElseIf _rptType = NoticeRptType.InConfReferredTo And _commNotices.Count = 0 Then
+            ' An empty committee list leaves committees unfiltered, as for the website report.
+            _reportHeading &= " referred to any committee"
+            restrictions.Add("table_hearingnotice.conf = 1")
         ElseIf _rptType = NoticeRptType.InConfReferredTo Then
             _reportHeading &= " referred to "
             restrictions.Add("table_hearingnotice.conf = 1")

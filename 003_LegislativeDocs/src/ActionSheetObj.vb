@@ -49,8 +49,10 @@ Public Class ActionSheetObj
             'Step 5 - file the doc, the html, and the pdf file
             Try
                 Dim eclipseVault As New FileVault.EclipseVault
-                ' Each AddFile overwrites File, so the last store's result is returned.
+                ' A refused .doc keeps the temp copies and returns False; after that each AddFile
+                ' overwrites File, so the last store's result is returned.
                 File = eclipseVault.AddFile(_internalName)
+                If Not File Then Return False
                 Dim myWebVault As New FileVault.WebVault
                 File = myWebVault.AddFile(outputFilename & ".pdf")
                 File = myWebVault.AddFile(outputFilename & ".htm")
@@ -96,7 +98,7 @@ Public Class ActionSheetObj
         Dim body As String = Nothing
         Try
             Dim smtp As New System.Net.Mail.SmtpClient()
-            smtp.Credentials = New System.Net.NetworkCredential("mailinglist", "<smtp-password>")
+            ' The host and the mail account come from the config file's <system.net><mailSettings>.
             Select Case GetDocType(_internalName)
                 Case "ActionSheetSenate"
                     message.To.Add("recipient1@legislature.example")

@@ -65,7 +65,7 @@ Partial Public Class FloorActionObj
         Dim message As New System.Net.Mail.MailMessage
         Try
             Dim smtp As New System.Net.Mail.SmtpClient()
-            smtp.Credentials = New System.Net.NetworkCredential("mailinglist", "<smtp-password>")
+            ' The host and the mail account come from the config file's <system.net><mailSettings>.
             message.From = New System.Net.Mail.MailAddress("senateclerk@legislature.example")
             message.To.Add("webmaster@legislature.example")
             message.Subject = _title

@@ -68,9 +68,10 @@ Public Class FloorAmendmentObj
             'Step 5 - file the doc, the html, and the pdf file
             Try
                 Dim eclipseVault As New FileVault.EclipseVault
-                ' Each AddFile overwrites File, so the value returned is the bill info store's
-                ' result for the .DOC.
+                ' A refused .DOC keeps the temp copies and returns False; after that each AddFile
+                ' overwrites File, so the value returned is the bill info store's result for the .DOC.
                 File = eclipseVault.AddFile(_internalName)
+                If Not File Then Return False
                 Dim myWebVault As New FileVault.WebVault
                 File = myWebVault.AddFile(OutputFilename & ".pdf")
                 File = myWebVault.AddFile(OutputFilename & ".htm")

@@ -239,6 +239,8 @@ Public Class JcMcDcObj
         Try
             Dim eclipseVault As New FileVault.EclipseVault
             File = eclipseVault.AddFile(_internalName)
+            ' A refused .doc keeps the temp copies and returns False.
+            If Not File Then Return False
             Dim myWebVault As New FileVault.WebVault
             File = myWebVault.AddFile(outputFilename & ".pdf")
             File = myWebVault.AddFile(outputFilename & ".htm")
@@ -393,15 +395,13 @@ Public Class JcMcDcObj
             lookupcommand.CommandText = UpdateCommandString
             lookupcommand.Parameters.AddWithValue("@_billtype", _billType)
             lookupcommand.Parameters.AddWithValue("@_number", _number.ToString)
-            ' A field left as Nothing gives a parameter with no value, and SqlClient then
-            ' reports that parameter as not supplied. All six text fields must be set, even if
-            ' only to "".
-            lookupcommand.Parameters.AddWithValue("@_measureTitle", _measureTitle)
-            lookupcommand.Parameters.AddWithValue("@_reportTitle", _reportTitle)
-            lookupcommand.Parameters.AddWithValue("@_description", _description)
-            lookupcommand.Parameters.AddWithValue("@_sSpecial", _sSpecial)
-            lookupcommand.Parameters.AddWithValue("@_hSpecial", _hSpecial)
-            lookupcommand.Parameters.AddWithValue("@_actionTitle", _actionTitle)
+            ' A text field left as Nothing is stored as NULL, which Exists reads back as "".
+            lookupcommand.Parameters.AddWithValue("@_measureTitle", If(CObj(_measureTitle), DBNull.Value))
+            lookupcommand.Parameters.AddWithValue("@_reportTitle", If(CObj(_reportTitle), DBNull.Value))
+            lookupcommand.Parameters.AddWithValue("@_description", If(CObj(_description), DBNull.Value))
+            lookupcommand.Parameters.AddWithValue("@_sSpecial", If(CObj(_sSpecial), DBNull.Value))
+            lookupcommand.Parameters.AddWithValue("@_hSpecial", If(CObj(_hSpecial), DBNull.Value))
+            lookupcommand.Parameters.AddWithValue("@_actionTitle", If(CObj(_actionTitle), DBNull.Value))
 
             coneference.Open()
             running = lookupcommand.ExecuteNonQuery
@@ -647,12 +647,12 @@ Public Class JcMcDcObj
         Dim command As SqlCommand = New SqlCommand(UpdateCommandString, connection)
         command.Parameters.AddWithValue("@_billtype", _billType)
         command.Parameters.AddWithValue("@_number", _number.ToString)
-        command.Parameters.AddWithValue("@_measureTitle", _measureTitle)
-        command.Parameters.AddWithValue("@_reportTitle", _reportTitle)
-        command.Parameters.AddWithValue("@_description", _description)
-        command.Parameters.AddWithValue("@_sSpecial", _sSpecial)
-        command.Parameters.AddWithValue("@_hSpecial", _hSpecial)
-        command.Parameters.AddWithValue("@_actionTitle", _actionTitle)
+        command.Parameters.AddWithValue("@_measureTitle", If(CObj(_measureTitle), DBNull.Value))
+        command.Parameters.AddWithValue("@_reportTitle", If(CObj(_reportTitle), DBNull.Value))
+        command.Parameters.AddWithValue("@_description", If(CObj(_description), DBNull.Value))
+        command.Parameters.AddWithValue("@_sSpecial", If(CObj(_sSpecial), DBNull.Value))
+        command.Parameters.AddWithValue("@_hSpecial", If(CObj(_hSpecial), DBNull.Value))
+        command.Parameters.AddWithValue("@_actionTitle", If(CObj(_actionTitle), DBNull.Value))
         Try
             connection.Open()
             UpdateMeasure = command.ExecuteNonQuery > 0

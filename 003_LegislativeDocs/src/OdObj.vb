@@ -54,10 +54,10 @@ Public Class OdObj
             ' Reached only if conversion succeeded, because the Catch above always throws.
             Try
                 Dim Datvault1 As New FileVault.EclipseVault
-                ' The .doc goes to EclipseVault and the .pdf and .htm go to WebVault. File
-                ' keeps only the last AddFile result, and the three temp copies are deleted
-                ' whatever the earlier results were.
+                ' The .doc goes to EclipseVault and the .pdf and .htm go to WebVault. If
+                ' EclipseVault refuses the .doc, the three temp copies stay and File returns False.
                 File = Datvault1.AddFile(_internalName)
+                If Not File Then Return False
                 Dim datvault2 As New FileVault.WebVault
                 File = datvault2.AddFile(newFilename & ".pdf")
                 File = datvault2.AddFile(newFilename & ".htm")

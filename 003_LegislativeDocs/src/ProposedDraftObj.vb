@@ -93,6 +93,8 @@ Public Class ProposedDraftObj
             Dim vault As New EclipseVault
             ' The .doc source goes to EclipseVault, and the converted files go to WebVault.
             returnVal = vault.AddFile(_internalName)
+            ' A refused .doc keeps the temp files and returns False.
+            If Not returnVal Then Return False
 
             Dim wv_web As New WebVault
             returnVal = wv_web.AddFile(oldFileName & ".pdf")

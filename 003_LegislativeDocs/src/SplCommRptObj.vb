@@ -99,6 +99,8 @@ Public Class SplCommRptObj
             ' The .doc source goes to EclipseVault and DraftingVault, and the converted files go
             ' to WebVault.
             returnVal = vault.AddFile(_internalName)
+            ' A refused .doc keeps the temp files and returns False.
+            If Not returnVal Then Return False
 
             Dim dvault As New DraftingVault
             returnVal = dvault.AddFile(_internalName)

@@ -220,11 +220,12 @@ Public Class GridViewExportUtil
     End Sub
     ''' <summary>
     ''' LinkButtons and HyperLinks are swapped for Labels at the same index, so their text keeps its
-    ''' column position. ImageButtons and DropDownLists are removed and add no column.
+    ''' column position. ImageButtons and DropDownLists are removed and add no column. The loop
+    ''' runs from the last control back, so a removal moves none of the controls still to visit.
     ''' </summary>
     Private Shared Sub PrepareControlForExport(ByVal control As Control)
 
-        For i As Integer = 0 To control.Controls.Count - 1
+        For i As Integer = control.Controls.Count - 1 To 0 Step -1
 
 
 

@@ -171,11 +171,11 @@ Public Class DailyCdSenate : Inherits FileVault
         Dim w, s As String
         Dim arCommitteeReports As ArrayList
         Dim bExists As Boolean
+        Dim HTMLFileDigest As System.IO.StreamWriter
 
         Try
             'digest file
             Dim FileDigest As String
-            Dim HTMLFileDigest As System.IO.StreamWriter
 
 
             FileDigest = target & "DailyDigest.htm"
@@ -301,13 +301,16 @@ Public Class DailyCdSenate : Inherits FileVault
                 Select Case doc_type
 
                     ' committee reports
-                    Case "StandingCommitteeReportSenate", "ConferenceCommitteeReport"
+                    Case "StandingCommitteeReportSenate", "ConferenceCommitteeReport", "SpecialCommitteeReport"
                         If doc_type = "StandingCommitteeReportSenate" Then
                             ' Keeps the text after the first letter of the report code up to the
                             ' next underscore, so "SB123_SSCR45_A.PDF" gives "SCR45". An
                             ' underscore must follow the code, else Left gets a negative length
                             ' and throws.
                             committee_report = Right(MyFile, Len(MyFile) - InStr(MyFile, "SSCR"))
+                        ElseIf doc_type = "SpecialCommitteeReport" Then
+                            ' The whole code: "SB12_SPCR3_.PDF" gives "SPCR3".
+                            committee_report = Right(MyFile, Len(MyFile) - InStr(MyFile, "SPCR") + 1)
                         Else
                             committee_report = Right(MyFile, Len(MyFile) - InStr(MyFile, "CCR"))
                         End If
@@ -420,8 +423,6 @@ Public Class DailyCdSenate : Inherits FileVault
                             MEASURE_LABEL = "<td class=""bold""><u><big>" & res & "</u></big><br />" & res_title & "</td></tr><tr><td class=""small"">" & description & "</td>"
                         End If
 
-                    ' SpecialCommitteeReport is accepted by GetCdPath but lands here, so a day
-                    ' holding one stops the whole digest.
                     Case Else
                         Throw New InfoSystemException("DailyCdSenate.CreateDigest: unsupported file type " & MyFile)
                 End Select
@@ -438,6 +439,7 @@ Public Class DailyCdSenate : Inherits FileVault
             HTMLFileDigest.Close()
 
         Catch ex As Exception
+            If HTMLFileDigest IsNot Nothing Then HTMLFileDigest.Close()
             Throw New InfoSystemException("DailyCdSenate.CreateDigest: digest file creation error. " & ex.Message)
         End Try
 

@@ -140,12 +140,19 @@ Public Class DraftingVault
         Try
             ' special case for Committee Report - overwrite the ones in bill and resolution directories
             If bngther = "ConferenceCommitteeReport" Or bngther = "SpecialCommitteeReport" Then
-                ' The path is built from the whole file name, not just the part after the last
-                ' space.
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & FileName
+                ' AddFile stored the report under the part of its name after the last space.
+                N = 1
+                NN = 0
+                Do
+                    TempBillNumber = NN
+                    NN = InStr(N, FileName, " ")
+                    N = NN + 1
+                Loop While NN <> 0
+                BillNumber = Right(FileName, Len(FileName) - TempBillNumber)
+                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
                 My.Computer.FileSystem.DeleteFile(bngther)
 
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & FileName
+                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
                 My.Computer.FileSystem.DeleteFile(bngther)
             Else
                 My.Computer.FileSystem.DeleteFile(bngther)

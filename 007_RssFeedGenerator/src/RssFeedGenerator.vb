@@ -106,6 +106,7 @@ Public Class FloorActionFeedGenerator
         Catch ex As Exception
             Return False
         Finally
+            If rssFile IsNot Nothing Then rssFile.Close()
             cn.Close()
             cmd.Dispose()
             cn.dispose()
@@ -174,7 +175,8 @@ Public Class BroadcastFeedGenerator
 
                 ' output it
                 rssFile.WriteLine("<item>")
-                rssFile.WriteLine("<title>" & title & "</title>")
+                ' The title is escaped, so an ampersand or angle bracket keeps the feed well formed.
+                rssFile.WriteLine("<title>" & System.Security.SecurityElement.Escape(title) & "</title>")
                 rssFile.WriteLine("<description><![CDATA[" & desc & "]]></description>")
                 rssFile.WriteLine("<pubDate>" & pubDate & "</pubDate>")
 
@@ -196,6 +198,7 @@ Public Class BroadcastFeedGenerator
         Catch ex As Exception
             Throw ex
         Finally
+            If rssFile IsNot Nothing Then rssFile.Close()
             cn.Close()
             cmd.Dispose()
             cn.Dispose()
@@ -237,6 +240,7 @@ Public Class StatusFeedGenerator
         cmd.Parameters.AddWithValue("@_measureType", _measureType)
         cmd.Parameters.AddWithValue("@_measureNumber", _measureNumber.ToString)
         Dim rdr As SqlDataReader
+        Dim rssFile As StreamWriter
 
         Try
             cn.Open()
@@ -246,7 +250,6 @@ Public Class StatusFeedGenerator
             Dim status_key As Integer
             Dim pubdate, desc, sdate, m As String
             Dim link, filePath, filePath2 As String
-            Dim rssFile As StreamWriter
             Dim board As String
             m = _measureType & CType(_measureNumber, String)
             link = SharedStuff.WebsiteLink & SharedStuff.SessionLink & SharedStuff.StatusLink & m
@@ -283,7 +286,7 @@ Public Class StatusFeedGenerator
                 End If
                 ' output it
                 rssFile.WriteLine("<item>")
-                rssFile.WriteLine("<title>" & sdate & " " & m & ": " & rdr("status_text").ToString & "</title>")
+                rssFile.WriteLine("<title>" & sdate & " " & m & ": " & System.Security.SecurityElement.Escape(rdr("status_text").ToString) & "</title>")
                 rssFile.WriteLine("<description>" & sdate & " " & m & ": " & board & "Status Update</description>")
                 rssFile.WriteLine("<pubDate>" & pubdate & "</pubDate>")
                 rssFile.WriteLine("<link>" & link & "</link>")
@@ -306,6 +309,7 @@ Public Class StatusFeedGenerator
             Throw ex
 
         Finally
+            If rssFile IsNot Nothing Then rssFile.Close()
             cn.close()
             cmd.Dispose()
             cn.Dispose()
