@@ -141,14 +141,7 @@ Public Class DraftingVault
             ' special case for Committee Report - overwrite the ones in bill and resolution directories
             If bngther = "ConferenceCommitteeReport" Or bngther = "SpecialCommitteeReport" Then
                 ' AddFile stored the report under the part of its name after the last space.
-                N = 1
-                NN = 0
-                Do
-                    TempBillNumber = NN
-                    NN = InStr(N, FileName, " ")
-                    N = NN + 1
-                Loop While NN <> 0
-                BillNumber = Right(FileName, Len(FileName) - TempBillNumber)
+                BillNumber = Mid(FileName, InStrRev(FileName, " ") + 1)
                 bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
                 My.Computer.FileSystem.DeleteFile(bngther)
 
