@@ -185,28 +185,22 @@ Public Class SharedStuff
 
     Public Shared Function TypeSplit(ByRef measure As String) As String
         Dim components() As String
-        Dim returnType As String
 
         ' Because each prefix is a capture group, Regex.Split keeps the matched prefix:
         ' "SB123" splits to "", "SB", "123". The first match is used, so leading text lands in
         ' element 0. A name with no prefix gives one element and the index below throws.
         components = Text.RegularExpressions.Regex.Split(measure, "(HB)|(HR)|(HCR)|(SB)|(SR)|(SCR)|(GM)|(JC)|(MC)|(DC)", Text.RegularExpressions.RegexOptions.IgnoreCase)
-        returnType = components(1)
-
-        Return (returnType)
+        Return components(1)
     End Function
 
     Public Shared Function NumberSplit(ByRef measure As String) As String
 
         Dim components() As String
-        Dim returnNumber As String
 
         ' Same split as TypeSplit. Element 2 is everything after the first prefix, e.g. "HCR12
         ' FD" gives "12 FD".
         components = Text.RegularExpressions.Regex.Split(measure, "(HB)|(HR)|(HCR)|(SB)|(SR)|(SCR)|(GM)|(JC)|(MC)|(DC)", Text.RegularExpressions.RegexOptions.IgnoreCase)
-        returnNumber = components(2)
-
-        Return (returnNumber)
+        Return components(2)
     End Function
 
     Public Shared Function GetDocType(ByVal DocName As String) As String

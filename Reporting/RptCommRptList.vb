@@ -1,10 +1,6 @@
 Imports System.Data.SqlClient
 Imports EclipseShared
 Imports EclipseShared.SharedStuff
-Imports EclipseShared.ExceptionHelper
-Imports EclipseShared.SqlHelper
-Imports EclipseShared.GlobalConstants
-Imports System.Net.Mail
 
 
 ''' <summary>

@@ -1,16 +1,12 @@
 Imports System.Data.SqlClient
 Imports EclipseShared
 Imports EclipseShared.SharedStuff
-Imports EclipseShared.ExceptionHelper
-Imports EclipseShared.SqlHelper
-Imports EclipseShared.GlobalConstants
-Imports System.Net.Mail
 
 
 
 ''' <summary>
 ''' Builds the hearing-notice query and a readable heading from the filter properties. Generate
-''' rewrites ReportHeading on every call and sets RptType to Standard if it was None.
+''' rewrites ReportHeading on every call and sets RptType to Website if it was unset.
 ''' </summary>
 Public Class RptHearingNotice
     Private _hearingDate As Date
@@ -82,7 +78,7 @@ Public Class RptHearingNotice
         Dim item As String
         Dim commIndex As Integer = 0
 
-        ' None is treated as Standard, so the heading and query below always have a concrete type.
+        ' An unset type is treated as Website, so the heading and query below always have a concrete type.
         If _rptType = 0 Then
             _rptType = NoticeRptType.Website
         End If
