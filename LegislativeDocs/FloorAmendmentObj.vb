@@ -11,8 +11,8 @@ Public Class FloorAmendmentObj
         Get
             Return _cdDate
         End Get
-        Set(ByVal cddd As Date)
-            _cdDate = cddd
+        Set(ByVal Value As Date)
+            _cdDate = Value
         End Set
     End Property
 

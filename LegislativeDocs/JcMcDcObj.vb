@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports eclipseshared.sharedstuff
+Imports EclipseShared.SharedStuff
 
 
 ''' <summary>
@@ -359,26 +359,26 @@ Public Class JcMcDcObj
     ''' insert affected no rows.
     ''' </summary>
     Public Overridable Function AddMeasure() As Boolean
-        Dim UpdateCommandString As String
+        Dim insertCommandString As String
 
 
         If _number > 0 And _billType <> "" Then
-            UpdateCommandString = "INSERT INTO Table_Measure (type, number, measure_title, report_title, description, s_special, h_special, action_title) VALUES (@_billtype, @_number, @_measureTitle, @_reportTitle, @_description, @_sSpecial, @_hSpecial, @_actionTitle)"
+            insertCommandString = "INSERT INTO Table_Measure (type, number, measure_title, report_title, description, s_special, h_special, action_title) VALUES (@_billtype, @_number, @_measureTitle, @_reportTitle, @_description, @_sSpecial, @_hSpecial, @_actionTitle)"
         Else
             Throw New EclipseShared.InfoSystemException("JCMCDCObj.AddMeasure: No valid BillType/Number found")
         End If
         Dim lookUpComStr As String = _
             "SELECT p_key from table_measure where type=@_billtype2 and number=@_number2"
 
-        Dim coneference As New SqlConnection(EclipseShared.SharedStuff.TestClerksConnString)
+        Dim connection As New SqlConnection(EclipseShared.SharedStuff.TestClerksConnString)
 
         Dim lookupcommand As SqlCommand = _
-                                         New SqlCommand(lookUpComStr, coneference)
+                                         New SqlCommand(lookUpComStr, connection)
         lookupcommand.Parameters.AddWithValue("@_billtype2", _billType)
         lookupcommand.Parameters.AddWithValue("@_number2", _number.ToString)
         Try
-            Dim running As Integer
-            coneference.Open()
+            Dim rowCount As Integer
+            connection.Open()
             Dim reader As SqlDataReader = lookupcommand.ExecuteReader
             If reader.Read Then
                 ' The connection is still open here; the Finally closes it.
@@ -388,11 +388,11 @@ Public Class JcMcDcObj
             End If
             ' Closing the connection also closes the open reader. The command can only be
             ' reused for the insert once that reader is gone.
-            coneference.Close()
+            connection.Close()
 
             ' The @_billtype2 and @_number2 parameters stay in the collection. The INSERT text
             ' does not reference them.
-            lookupcommand.CommandText = UpdateCommandString
+            lookupcommand.CommandText = insertCommandString
             lookupcommand.Parameters.AddWithValue("@_billtype", _billType)
             lookupcommand.Parameters.AddWithValue("@_number", _number.ToString)
             ' A text field left as Nothing is stored as NULL, which Exists reads back as "".
@@ -403,10 +403,10 @@ Public Class JcMcDcObj
             lookupcommand.Parameters.AddWithValue("@_hSpecial", If(CObj(_hSpecial), DBNull.Value))
             lookupcommand.Parameters.AddWithValue("@_actionTitle", If(CObj(_actionTitle), DBNull.Value))
 
-            coneference.Open()
-            running = lookupcommand.ExecuteNonQuery
-            coneference.Close()
-            If running > 0 Then
+            connection.Open()
+            rowCount = lookupcommand.ExecuteNonQuery
+            connection.Close()
+            If rowCount > 0 Then
 
                 ' New parameter names are needed because @_billtype and @_number are already
                 ' in the collection. Repeating a name would fail.
@@ -414,11 +414,10 @@ Public Class JcMcDcObj
                 lookupcommand.Parameters.AddWithValue("@_billtype3", _billType)
                 lookupcommand.Parameters.AddWithValue("@_number3", _number.ToString)
 
-                coneference.Open()
+                connection.Open()
                 ' The duplicate check above means at most one row matches. If no row comes
                 ' back, CInt(Nothing) gives 0.
-                Dim measureId As Integer = CInt(lookupcommand.ExecuteScalar)
-                _measureID = measureId
+                _measureID = CInt(lookupcommand.ExecuteScalar)
                 AddMeasure = True
 
             Else
@@ -432,7 +431,7 @@ Public Class JcMcDcObj
 
 
         Finally
-            coneference.Close()
+            connection.Close()
         End Try
 
 
@@ -444,13 +443,13 @@ Public Class JcMcDcObj
     ''' </summary>
     Function DeleteMeasure() As Boolean
         Dim DeleteComStr As String
-        Dim useIDIsTrue As Boolean
+        Dim useID As Boolean
         If _measureID > 1 Then
             DeleteComStr = "DELETE from Table_measure where p_key = @_measureID"
-            useIDIsTrue = True
+            useID = True
         ElseIf _number > 0 And _billType <> "" Then
             DeleteComStr = "DELETE from table_measure where type = @_billtype and number = @_number"
-            useIDIsTrue = False
+            useID = False
         Else
             Throw New EclipseShared.InfoSystemException("JCMCDCObj.DeleteMeasure: No valid MeasureID, BillType, or Number found")
 
@@ -458,7 +457,7 @@ Public Class JcMcDcObj
 
         Dim connection As New SqlConnection(EclipseShared.SharedStuff.TestClerksConnString)
         Dim command As SqlCommand = New SqlCommand(DeleteComStr, connection)
-        If useIDIsTrue = True Then
+        If useID = True Then
             command.Parameters.AddWithValue("@_measureID", _measureID.ToString)
         Else
             command.Parameters.AddWithValue("@_billtype", _billType)
@@ -490,23 +489,23 @@ Public Class JcMcDcObj
     ''' </summary>
     Public Function Exists() As Boolean
         Dim comStr As String
-        Dim useIDStr As Boolean
+        Dim useID As Boolean
 
         Dim CheckExistConnection As New SqlConnection(EclipseShared.SharedStuff.ReportsConnString)
         If _measureID > 0 Then
 
             comStr = "SELECT * from vw_measure where p_key = @_measureID"
-            useIDStr = True
+            useID = True
         ElseIf _number > 0 And _billType <> "" Then
 
             comStr = "SELECT * from vw_Measure where type = @_billType and number = @_number"
-            useIDStr = False
+            useID = False
         Else
             Throw New EclipseShared.InfoSystemException("JCMCDCObj.Exists: No valid MeasureID, BillType, or Number found")
         End If
 
         Dim CheckExistCommand As SqlCommand = New SqlCommand(comStr, CheckExistConnection)
-        If useIDStr = True Then
+        If useID = True Then
             CheckExistCommand.Parameters.AddWithValue("@_measureID", _measureID.ToString)
         Else
             CheckExistCommand.Parameters.AddWithValue("@_billType", _billType)
@@ -606,11 +605,11 @@ Public Class JcMcDcObj
 
     Public Function GetInfo() As DataSet
         Dim typnumstr As String
-        Dim useTypeStr As Boolean = False
+        Dim useType As Boolean = False
         If _billType <> "" And _number <> 0 Then
             typnumstr = "type=@_billType and number=" & _
                             _number.ToString
-            useTypeStr = True
+            useType = True
         ElseIf _measureID <> 0 Then
             typnumstr = "p_key=" & _measureID
         Else
@@ -620,7 +619,7 @@ Public Class JcMcDcObj
 
         Dim comStr As String = "SELECT * from vw_measure WHERE " & typnumstr
         Dim command As New SqlCommand(comStr)
-        If useTypeStr = True Then
+        If useType = True Then
             command.Parameters.AddWithValue("@_billType", _billType)
         End If
         GetInfo = EclipseShared.SharedStuff.FillDataSet(command, "Info")

@@ -1,5 +1,5 @@
 Imports System.Configuration
-Imports eclipseshared.sharedstuff
+Imports EclipseShared.SharedStuff
 
 
 Public Class OdObj
@@ -13,36 +13,35 @@ Public Class OdObj
         ' The InternalName setter upper-cases the name, so only upper-case ".HTM", ".PDF" and
         ' ".DOC" can match here. Because only the last four characters are compared, ".HTML"
         ' and ".DOCX" fall through to the final Else and are rejected.
-        Dim ODType As String = Right(_internalName, 4)
-        Dim newFilename As String
-        If ODType = ".HTM" Or ODType = ".PDF" Then
-            Dim datvault As FileVault.WebVault
-            datvault = New FileVault.WebVault
+        Dim extension As String = Right(_internalName, 4)
+        Dim outputFilename As String
+        If extension = ".HTM" Or extension = ".PDF" Then
+            Dim myWebVault As New FileVault.WebVault
             Try
                 ' The temp copy is deleted only when AddFile returns True. On False the copy
                 ' stays and File returns False.
-                File = datvault.AddFile(_internalName)
-                If File = True Then
-                    My.Computer.FileSystem.DeleteFile((ConfigurationManager.AppSettings.Item("TempCopyArea") & _internalName))
+                File = myWebVault.AddFile(_internalName)
+                If File Then
+                    My.Computer.FileSystem.DeleteFile(ConfigurationManager.AppSettings.Item("TempCopyArea") & _internalName)
 
                 End If
             Catch ex As Exception
                 Throw New EclipseShared.InfoSystemException("OdObj.File: Error filing " & _internalName & ". " & ex.Message)
 
             End Try
-        ElseIf ODType = ".DOC" Then
+        ElseIf extension = ".DOC" Then
             ' Drops the extension, turns spaces into underscores and adds a trailing
             ' underscore, e.g. "ORDER OF DAY.DOC" becomes "ORDER_OF_DAY_". The filing steps
             ' below expect the outputs at this name plus ".htm" and ".pdf".
-            newFilename = Left(_internalName, Len(_internalName) - 4)
-            newFilename = Replace(newFilename, " ", "_") & "_"
+            outputFilename = Left(_internalName, Len(_internalName) - 4)
+            outputFilename = Replace(outputFilename, " ", "_") & "_"
             Dim WordApp As New Microsoft.Office.Interop.Word.Application
             Try
 
                 WordApp.Visible = False
-                WordApp.Documents.Open((EclipseShared.SharedStuff.TempCopyArea & _internalName))
-                WordApp.ActiveDocument.SaveAs((EclipseShared.SharedStuff.TempCopyArea & newFilename), EclipseShared.SharedStuff._wdFormatFilteredHTML)
-                WordApp.ActiveDocument.ExportAsFixedFormat((EclipseShared.SharedStuff.TempCopyArea & newFilename), Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+                WordApp.Documents.Open(EclipseShared.SharedStuff.TempCopyArea & _internalName)
+                WordApp.ActiveDocument.SaveAs(EclipseShared.SharedStuff.TempCopyArea & outputFilename, EclipseShared.SharedStuff._wdFormatFilteredHTML)
+                WordApp.ActiveDocument.ExportAsFixedFormat(EclipseShared.SharedStuff.TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
             Catch ex As Exception
                 Throw New EclipseShared.InfoSystemException("OdObj.File: Word error with " & _internalName & ": " & ex.Message)
             Finally
@@ -53,17 +52,17 @@ Public Class OdObj
             End Try
             ' Reached only if conversion succeeded, because the Catch above always throws.
             Try
-                Dim Datvault1 As New FileVault.EclipseVault
+                Dim eclipseVault As New FileVault.EclipseVault
                 ' The .doc goes to EclipseVault and the .pdf and .htm go to WebVault. If
                 ' EclipseVault refuses the .doc, the three temp copies stay and File returns False.
-                File = Datvault1.AddFile(_internalName)
+                File = eclipseVault.AddFile(_internalName)
                 If Not File Then Return False
-                Dim datvault2 As New FileVault.WebVault
-                File = datvault2.AddFile(newFilename & ".pdf")
-                File = datvault2.AddFile(newFilename & ".htm")
+                Dim myWebVault As New FileVault.WebVault
+                File = myWebVault.AddFile(outputFilename & ".pdf")
+                File = myWebVault.AddFile(outputFilename & ".htm")
                 My.Computer.FileSystem.DeleteFile(EclipseShared.SharedStuff.TempCopyArea & _internalName)
-                My.Computer.FileSystem.DeleteFile((EclipseShared.SharedStuff.TempCopyArea & newFilename & ".htm"))
-                My.Computer.FileSystem.DeleteFile((EclipseShared.SharedStuff.TempCopyArea & newFilename & ".pdf"))
+                My.Computer.FileSystem.DeleteFile(EclipseShared.SharedStuff.TempCopyArea & outputFilename & ".htm")
+                My.Computer.FileSystem.DeleteFile(EclipseShared.SharedStuff.TempCopyArea & outputFilename & ".pdf")
             Catch ex As Exception
                 Throw New EclipseShared.InfoSystemException("OdObj.File: error filing " & _internalName & ". " & ex.Message)
             End Try

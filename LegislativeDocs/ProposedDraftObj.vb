@@ -28,18 +28,18 @@ Public Class ProposedDraftObj
 
         ' InternalName is stored uppercased, so the extensions compare as .HTM, .PDF and .DOC.
         Dim extension As String = Right(_internalName, 4)
-        Dim oldFileName As String
+        Dim outputFilename As String
         Dim returnVal As Boolean
 
         'Handle htm/pdf
         If extension = ".HTM" Or _
                 extension = ".PDF" Then
-            Dim wv As New WebVault
-            Dim cds As New DailyCdSenate(_cdDate)
+            Dim myWebVault As New WebVault
+            Dim myCDVault As New DailyCdSenate(_cdDate)
             Try
-                returnVal = wv.AddFile(_internalName)
+                returnVal = myWebVault.AddFile(_internalName)
                 ' Senate users (UserChamber "S") also file to DailyCdSenate for CdDate.
-                If UserChamber = "S" Then returnVal = cds.AddFile(_internalName)
+                If UserChamber = "S" Then returnVal = myCDVault.AddFile(_internalName)
                 ' The temp copy is deleted only after filing succeeds, so a failure leaves it in
                 ' TempCopyArea.
                 My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
@@ -54,8 +54,8 @@ Public Class ProposedDraftObj
 
         ' For example, "HB 12 DRAFT.DOC" becomes "HB 12 DRAFT" and then "HB_12_DRAFT_"; the
         ' outputs are expected at that base plus .htm and .pdf.
-        oldFileName = Left(_internalName, Len(_internalName) - 4)
-        oldFileName = Replace(oldFileName, " ", "_") & "_"
+        outputFilename = Left(_internalName, Len(_internalName) - 4)
+        outputFilename = Replace(outputFilename, " ", "_") & "_"
 
         ' Create Word
 
@@ -70,8 +70,8 @@ Public Class ProposedDraftObj
 
             ' Save complete document in HTML
 
-            WordApp.ActiveDocument.SaveAs(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
-            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & oldFileName, _
+            WordApp.ActiveDocument.SaveAs(TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
+            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & outputFilename, _
                 Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
 
 
@@ -87,29 +87,29 @@ Public Class ProposedDraftObj
         End Try
 
 
-        ' File wv,eclipsevault etc
+        ' File in EclipseVault, WebVault etc
         Try
 
-            Dim vault As New EclipseVault
+            Dim eclipseVault As New EclipseVault
             ' The .doc source goes to EclipseVault, and the converted files go to WebVault.
-            returnVal = vault.AddFile(_internalName)
+            returnVal = eclipseVault.AddFile(_internalName)
             ' A refused .doc keeps the temp files and returns False.
             If Not returnVal Then Return False
 
-            Dim wv_web As New WebVault
-            returnVal = wv_web.AddFile(oldFileName & ".pdf")
-            returnVal = wv_web.AddFile(oldFileName & ".htm")
+            Dim myWebVault As New WebVault
+            returnVal = myWebVault.AddFile(outputFilename & ".pdf")
+            returnVal = myWebVault.AddFile(outputFilename & ".htm")
 
             If UserChamber = "S" Then
-                Dim dcs As New DailyCdSenate(_cdDate)
-                returnVal = dcs.AddFile(oldFileName & ".pdf")
-                returnVal = dcs.AddFile(oldFileName & ".htm")
+                Dim myCDVault As New DailyCdSenate(_cdDate)
+                returnVal = myCDVault.AddFile(outputFilename & ".pdf")
+                returnVal = myCDVault.AddFile(outputFilename & ".htm")
             End If
             ' The temp files are deleted only after every AddFile call has returned, so a filing
             ' error leaves all three in place.
             My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".htm")
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".pdf")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".pdf")
         Catch Excep As Exception
             Throw New InfoSystemException("ProposedDraftObj.File: error filing " & _internalName & ". " & Excep.Message)
 

@@ -18,16 +18,16 @@ Public Class ReferralSheetObj
 
         ' InternalName is stored uppercased, so the extensions compare as .HTM, .PDF and .DOC.
         Dim extension As String = Right(_internalName, 4)
-        Dim oldFileName As String
+        Dim outputFilename As String
         Dim returnVal As Boolean
 
         'Handle htm/pdf
         If extension = ".HTM" Or _
                 extension = ".PDF" Then
             ' A ready .htm or .pdf goes to WebVault only, with no chamber-specific copy.
-            Dim wv As New WebVault
+            Dim myWebVault As New WebVault
             Try
-                returnVal = wv.AddFile(_internalName)
+                returnVal = myWebVault.AddFile(_internalName)
                 ' Deleted only after WebVault accepts the file, so a failure leaves the temp copy
                 ' in place.
                 My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
@@ -42,8 +42,8 @@ Public Class ReferralSheetObj
 
         ' For example, "RS 5 SENATE.DOC" becomes "RS_5_SENATE_"; Word writes .htm and .pdf next to
         ' it.
-        oldFileName = Left(_internalName, Len(_internalName) - 4)
-        oldFileName = Replace(oldFileName, " ", "_") & "_"
+        outputFilename = Left(_internalName, Len(_internalName) - 4)
+        outputFilename = Replace(outputFilename, " ", "_") & "_"
 
         ' Create Word
 
@@ -58,9 +58,9 @@ Public Class ReferralSheetObj
 
             ' Save complete document in HTML
 
-            WordApp.ActiveDocument.SaveAs(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
+            WordApp.ActiveDocument.SaveAs(TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
 
-            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            WordApp.ActiveDocument.ExportAsFixedFormat(TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
 
 
         Catch Excep As Exception
@@ -74,28 +74,28 @@ Public Class ReferralSheetObj
 
         End Try
 
-        ' File wv,eclipsevault etc
+        ' File in EclipseVault, WebVault etc
         Try
 
-            Dim vault As New EclipseVault
+            Dim eclipseVault As New EclipseVault
             ' The .doc source goes to EclipseVault and DraftingVault, and the converted files go
             ' to WebVault.
-            returnVal = vault.AddFile(_internalName)
+            returnVal = eclipseVault.AddFile(_internalName)
             ' A refused .doc keeps the temp files and returns False.
             If Not returnVal Then Return False
 
-            Dim dvault As New DraftingVault
-            returnVal = dvault.AddFile(_internalName)
+            Dim draftingVault As New DraftingVault
+            returnVal = draftingVault.AddFile(_internalName)
 
-            Dim wv_web As New WebVault
-            returnVal = wv_web.AddFile(oldFileName & ".pdf")
-            returnVal = wv_web.AddFile(oldFileName & ".htm")
+            Dim myWebVault As New WebVault
+            returnVal = myWebVault.AddFile(outputFilename & ".pdf")
+            returnVal = myWebVault.AddFile(outputFilename & ".htm")
 
             ' Reached only when every AddFile call returned without error; otherwise the temp
             ' files stay.
             My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".htm")
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".pdf")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".pdf")
 
         Catch Excep As Exception
             Throw New InfoSystemException("ReferralSheetObj.File: error filing " & _internalName & ". " & Excep.Message)

@@ -29,23 +29,23 @@ Public Class SplCommRptObj
 
         ' InternalName is stored uppercased, so the extensions compare as .HTM, .PDF and .DOC.
         Dim extension As String = Right(_internalName, 4)
-        Dim oldFileName As String
+        Dim outputFilename As String
         Dim returnVal As Boolean
 
         'Handle htm/pdf
         If extension = ".HTM" Or _
                 extension = ".PDF" Then
-            Dim wv As New WebVault
-            Dim cds As New DailyCdSenate(_cdDate)
+            Dim myWebVault As New WebVault
+            Dim myCDVault As New DailyCdSenate(_cdDate)
             Try
-                returnVal = wv.AddFile(_internalName)
+                returnVal = myWebVault.AddFile(_internalName)
                 ' Senate users (UserChamber "S") also file to DailyCdSenate for CdDate.
-                If UserChamber = "S" Then returnVal = cds.AddFile(_internalName)
+                If UserChamber = "S" Then returnVal = myCDVault.AddFile(_internalName)
                 ' Only a ready PDF also goes to BillInfoVault; an .htm is filed to web and
                 ' DailyCdSenate only.
                 If extension = ".PDF" Then
-                    Dim bis_web As New BillInfoVault
-                    returnVal = bis_web.AddFile(_internalName)
+                    Dim billInfoVault As New BillInfoVault
+                    returnVal = billInfoVault.AddFile(_internalName)
                 End If
                 My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
             Catch Excep As Exception
@@ -58,8 +58,8 @@ Public Class SplCommRptObj
             Throw New InfoSystemException("SplCommRptObj.File: cannot file " & _internalName & ", needs to have .doc extension.")
 
         ' For example, "SCR 3.DOC" becomes "SCR_3_"; the .htm and .pdf outputs use that base.
-        oldFileName = Left(_internalName, Len(_internalName) - 4)
-        oldFileName = Replace(oldFileName, " ", "_") & "_"
+        outputFilename = Left(_internalName, Len(_internalName) - 4)
+        outputFilename = Replace(outputFilename, " ", "_") & "_"
 
         ' Create Word
 
@@ -74,11 +74,11 @@ Public Class SplCommRptObj
 
             ' Save complete document in HTML
 
-            WordApp.ActiveDocument.SaveAs(TempCopyArea & oldFileName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
+            WordApp.ActiveDocument.SaveAs(TempCopyArea & outputFilename, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatFilteredHTML)
 
-            ' The PDF must end up at TempCopyArea & oldFileName, because the filing and delete
+            ' The PDF must end up at TempCopyArea & outputFilename, because the filing and delete
             ' steps below read it from there.
-            WordApp.ActiveDocument.ExportAsFixedFormat(ConfigurationManager.AppSettings("TempCopyArea") & oldFileName, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            WordApp.ActiveDocument.ExportAsFixedFormat(ConfigurationManager.AppSettings("TempCopyArea") & outputFilename, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
 
 
         Catch Excep As Exception
@@ -92,40 +92,40 @@ Public Class SplCommRptObj
 
         End Try
 
-        ' File wv,eclipsevault etc
+        ' File in EclipseVault, WebVault etc
         Try
 
-            Dim vault As New EclipseVault
+            Dim eclipseVault As New EclipseVault
             ' The .doc source goes to EclipseVault and DraftingVault, and the converted files go
             ' to WebVault.
-            returnVal = vault.AddFile(_internalName)
+            returnVal = eclipseVault.AddFile(_internalName)
             ' A refused .doc keeps the temp files and returns False.
             If Not returnVal Then Return False
 
-            Dim dvault As New DraftingVault
-            returnVal = dvault.AddFile(_internalName)
+            Dim draftingVault As New DraftingVault
+            returnVal = draftingVault.AddFile(_internalName)
 
-            Dim wv_web As New WebVault
-            returnVal = wv_web.AddFile(oldFileName & ".pdf")
-            returnVal = wv_web.AddFile(oldFileName & ".htm")
+            Dim myWebVault As New WebVault
+            returnVal = myWebVault.AddFile(outputFilename & ".pdf")
+            returnVal = myWebVault.AddFile(outputFilename & ".htm")
 
             If UserChamber = "S" Then
-                Dim dcs As New DailyCdSenate(_cdDate)
-                returnVal = dcs.AddFile(oldFileName & ".pdf")
-                returnVal = dcs.AddFile(oldFileName & ".htm")
+                Dim myCDVault As New DailyCdSenate(_cdDate)
+                returnVal = myCDVault.AddFile(outputFilename & ".pdf")
+                returnVal = myCDVault.AddFile(outputFilename & ".htm")
             End If
 
-            Dim bis_web As New BillInfoVault
+            Dim billInfoVault As New BillInfoVault
             ' BillInfoVault gets the PDF and the .doc source; these results do not change
             ' returnVal.
-            bis_web.AddFile(oldFileName & ".pdf")
-            bis_web.AddFile(_internalName)
+            billInfoVault.AddFile(outputFilename & ".pdf")
+            billInfoVault.AddFile(_internalName)
 
             ' Deletion happens only after all filing calls succeed, so an error leaves the temp
             ' files for another attempt.
             My.Computer.FileSystem.DeleteFile(TempCopyArea & _internalName)
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".htm")
-            My.Computer.FileSystem.DeleteFile(TempCopyArea & oldFileName & ".pdf")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".htm")
+            My.Computer.FileSystem.DeleteFile(TempCopyArea & outputFilename & ".pdf")
 
         Catch Excep As Exception
             Throw New InfoSystemException("SplCommRptObj.File: error filing " & _internalName & ": " & vbCrLf & vbCrLf & Excep.Message)
