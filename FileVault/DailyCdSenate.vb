@@ -167,7 +167,6 @@ Public Class DailyCdSenate : Inherits FileVault
             Throw New InfoSystemException("DailyCdSenate.CreateDigest: common file copying error. " & ex.Message)
         End Try
 
-        Dim body As String
         Dim w, s As String
         Dim arCommitteeReports As ArrayList
         Dim bExists As Boolean
@@ -239,7 +238,7 @@ Public Class DailyCdSenate : Inherits FileVault
             Dim COMMITTEE_REPORT_LABEL As String = "<td class=""boldborder"" rowspan=""2""></td>"
             Dim VIEW_STATUS_LABEL As String = "<td></td>"
             Dim MEASURE_LABEL As String = "<td></td>"
-            Dim counter As String = ""
+            Dim row As String = ""
             Dim linkstring As String
             Dim pdflink As String
 
@@ -290,7 +289,7 @@ Public Class DailyCdSenate : Inherits FileVault
                 ' list, and the last row is written after the loop.
                 If prev_bill_type = "" And bill_no = "" Then
                 ElseIf bill_type <> prev_bill_type Or bill_number <> bill_no Then
-                    counter = "<tr>" & COMMITTEE_REPORT_LABEL & VIEW_STATUS_LABEL & MEASURE_LABEL & "</tr>" : HTMLFileDigest.WriteLine(counter)
+                    row = "<tr>" & COMMITTEE_REPORT_LABEL & VIEW_STATUS_LABEL & MEASURE_LABEL & "</tr>" : HTMLFileDigest.WriteLine(row)
                     COMMITTEE_REPORT_LABEL = "<td class=""boldborder"" rowspan=""2""></td>"
                     VIEW_STATUS_LABEL = "<td></td>"
                     MEASURE_LABEL = "<td></td>"
@@ -433,7 +432,7 @@ Public Class DailyCdSenate : Inherits FileVault
 
             Next 'MyFile
 
-            counter = "<tr>" & COMMITTEE_REPORT_LABEL & VIEW_STATUS_LABEL & MEASURE_LABEL & "</tr>" : HTMLFileDigest.WriteLine(counter)
+            row = "<tr>" & COMMITTEE_REPORT_LABEL & VIEW_STATUS_LABEL & MEASURE_LABEL & "</tr>" : HTMLFileDigest.WriteLine(row)
             HTMLFileDigest.WriteLine("</table></P>")
             HTMLFileDigest.WriteLine("</body></html>")
             HTMLFileDigest.Close()

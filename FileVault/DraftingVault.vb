@@ -56,19 +56,17 @@ Public Class DraftingVault
     ''' well.
     ''' </summary>
     Public Overrides Function AddFile(ByRef FileName As String) As Boolean
-        Dim retval As Boolean
-        Dim N As Integer, NN As Integer
-        Dim StrTemp As String
+        Dim nextPos As Integer, position As Integer
+        Dim extension As String
         Dim FullFileName As String
         FileName = UCase(FileName)
-        Dim combineAppchan As Boolean
-        Dim Chamber As String
-        Dim bngther As String
+        Dim overwrite As Boolean
+        Dim destinationPath As String
         Dim BillNumber As String
-        Dim TempBillNumber As Integer
+        Dim lastSpace As Integer
 
-        StrTemp = Right(FileName, 4)
-        If StrTemp <> ".DOC" Then
+        extension = Right(FileName, 4)
+        If extension <> ".DOC" Then
             Throw New InfoSystemException("DraftingVault.AddFile: " & FileName & " needs .doc extension.")
         End If
 
@@ -78,35 +76,35 @@ Public Class DraftingVault
             Throw New InfoSystemException("DraftingVault.AddFile: " & FullFileName & " not found.")
         End If
 
-        ' set combine to true to do a copy that allows overwrite
-        combineAppchan = True
+        ' a copy that replaces the file already there
+        overwrite = True
 
         ' The result is either a full destination path or, for conference and special
         ' committee reports, just the type name, which the check below looks for.
-        bngther = SetAllYearsPath(FileName)
+        destinationPath = SetAllYearsPath(FileName)
 
         Try
             ' special case for Committee Report - overwrite the ones in bill and resolution directories
-            If bngther = "ConferenceCommitteeReport" Or bngther = "SpecialCommitteeReport" Then
-                N = 1
-                NN = 0
+            If destinationPath = "ConferenceCommitteeReport" Or destinationPath = "SpecialCommitteeReport" Then
+                nextPos = 1
+                position = 0
                 ' first, find out where the last space is
                 Do
-                    TempBillNumber = NN
-                    NN = InStr(N, FileName, " ")
-                    N = NN + 1
-                Loop While NN <> 0
-                BillNumber = Right(FileName, Len(FileName) - TempBillNumber)
+                    lastSpace = position
+                    position = InStr(nextPos, FileName, " ")
+                    nextPos = position + 1
+                Loop While position <> 0
+                BillNumber = Right(FileName, Len(FileName) - lastSpace)
 
                 ' These reports are copied into both the House and the Senate committee report
                 ' folders.
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
-                My.Computer.FileSystem.CopyFile(FullFileName, bngther, combineAppchan)
+                destinationPath = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
+                My.Computer.FileSystem.CopyFile(FullFileName, destinationPath, overwrite)
 
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
-                My.Computer.FileSystem.CopyFile(FullFileName, bngther, combineAppchan)
+                destinationPath = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
+                My.Computer.FileSystem.CopyFile(FullFileName, destinationPath, overwrite)
             Else
-                My.Computer.FileSystem.CopyFile(FullFileName, bngther, combineAppchan)
+                My.Computer.FileSystem.CopyFile(FullFileName, destinationPath, overwrite)
             End If
 
         Catch ex As Exception
@@ -122,33 +120,29 @@ Public Class DraftingVault
     ''' missing file throws, and the error is wrapped below.
     ''' </summary>
     Public Overrides Function DeleteFile(ByRef FileName As String) As Boolean
-        Dim StrTemp As String
-        Dim bngther As String
-        Dim N As Integer, NN As Integer
-        Dim FullFileName As String
-        Dim Chamber As String
+        Dim extension As String
+        Dim filePath As String
         Dim BillNumber As String
-        Dim TempBillNumber As String
 
-        StrTemp = UCase(Right(FileName, 4))
-        If StrTemp <> ".DOC" Then
+        extension = UCase(Right(FileName, 4))
+        If extension <> ".DOC" Then
             Throw New InfoSystemException("DraftingVault.AddFile: " & FileName & " needs .doc extension.")
         End If
 
-        bngther = SetAllYearsPath(FileName)
+        filePath = SetAllYearsPath(FileName)
 
         Try
             ' special case for Committee Report - overwrite the ones in bill and resolution directories
-            If bngther = "ConferenceCommitteeReport" Or bngther = "SpecialCommitteeReport" Then
+            If filePath = "ConferenceCommitteeReport" Or filePath = "SpecialCommitteeReport" Then
                 ' AddFile stored the report under the part of its name after the last space.
                 BillNumber = Mid(FileName, InStrRev(FileName, " ") + 1)
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
-                My.Computer.FileSystem.DeleteFile(bngther)
+                filePath = _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
+                My.Computer.FileSystem.DeleteFile(filePath)
 
-                bngther = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
-                My.Computer.FileSystem.DeleteFile(bngther)
+                filePath = _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & BillNumber
+                My.Computer.FileSystem.DeleteFile(filePath)
             Else
-                My.Computer.FileSystem.DeleteFile(bngther)
+                My.Computer.FileSystem.DeleteFile(filePath)
             End If
         Catch ex As Exception
             Throw New InfoSystemException("DraftingVault.DeleteFile: " & FileName & " deleting error." & ex.Message, ex)
@@ -164,27 +158,25 @@ Public Class DraftingVault
 
     'This function retuns a drafting  directory path based on filename and chamber 
     Private Function SetAllYearsPath(ByRef filename As String) As String
-        Dim bngthertype As String
-        Dim bngtherdes As String
+        Dim docType As String
+        Dim namePart As String
 
         Dim position As Integer
         Dim nextPos As Integer
         Dim finalpos As Integer
 
-        Dim BillNumber As String
-
-        bngthertype = EclipseShared.SharedStuff.GetDocType(filename)
+        docType = EclipseShared.SharedStuff.GetDocType(filename)
 
         ' for floor amendments, we need to get the chamber of the bill to get the right path
-        If bngthertype = "HseFloorAmendment" Then
-            bngtherdes = Replace(filename, "HFA", "")
-            bngthertype = EclipseShared.SharedStuff.GetDocType(bngtherdes)
-        ElseIf bngthertype = "SenFloorAmendment" Then
-            bngtherdes = Replace(filename, "SFA", "")
-            bngthertype = EclipseShared.SharedStuff.GetDocType(bngtherdes)
+        If docType = "HseFloorAmendment" Then
+            namePart = Replace(filename, "HFA", "")
+            docType = EclipseShared.SharedStuff.GetDocType(namePart)
+        ElseIf docType = "SenFloorAmendment" Then
+            namePart = Replace(filename, "SFA", "")
+            docType = EclipseShared.SharedStuff.GetDocType(namePart)
         End If
 
-        Select Case bngthertype
+        Select Case docType
             Case "StandingCommitteeReportHouse"
                 ' have to strip off the bill number, search for the second space, first space is after SCR
                 nextPos = 1
@@ -194,8 +186,8 @@ Public Class DraftingVault
                     position = InStr(nextPos, filename, " ")
                     nextPos = position + 1
                 Loop While position <> 0
-                bngtherdes = Right(filename, Len(filename) - finalpos)
-                Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & bngtherdes
+                namePart = Right(filename, Len(filename) - finalpos)
+                Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingHsePath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & namePart
 
             Case "StandingCommitteeReportSenate"
                 ' have to strip off the bill number, search for the second space, first space is after SCR
@@ -206,12 +198,12 @@ Public Class DraftingVault
                     position = InStr(nextPos, filename, " ")
                     nextPos = position + 1
                 Loop While position <> 0
-                bngtherdes = Right(filename, Len(filename) - finalpos)
+                namePart = Right(filename, Len(filename) - finalpos)
 
-                Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & bngtherdes
+                Return _currentYear & ConfigurationManager.AppSettings.Item("DraftingSenPath") & ConfigurationManager.AppSettings.Item("DraftingCommRptPath") & namePart
             ' Callers have to check for this name and work out the paths themselves.
             Case "ConferenceCommitteeReport", "SpecialCommitteeReport"
-                Return bngthertype
+                Return docType
                 'have to do special stuff for these, 
             Case "BillHouse"
                 ' Bills stay in the first-year folder for the whole biennium.

@@ -1,6 +1,5 @@
 Imports EclipseShared
 Imports System.Configuration
-Imports System.Data.Odbc
 Imports System.Data.SqlClient
 Imports DSGATEWAYLib
 Imports DSITEMENUMLib
@@ -184,7 +183,7 @@ Public Class EclipseVault
             newItem.set_CustomProp("rpt_title", 1, ReportTitle)
 
             RetVal = newItem.DSUpload
-            If RetVal <> 0 Then
+            If RetVal <> DSAXES_SUCCESS Then
                 Throw New InfoSystemException("EclipseVault.AddFile: error adding " & FileName)
             End If
 
@@ -204,13 +203,11 @@ Public Class EclipseVault
     ''' it throws.
     ''' </summary>
     Public Overrides Function DeleteFile(ByRef FileName As String) As Boolean
-        Dim readonlydsips As ItemEnum
-        Dim dsip As ItemObj
-        Dim readonlydsip1 As ItemObj
+        Dim foundItems As ItemEnum
+        Dim item As ItemObj
+        Dim foundItem As ItemObj
 
-        Dim ItemHandle As Long, retval As Long, n As Integer
-        Dim [Continue] As Integer, SortOrder As Integer, nItems As Integer
-        Dim ItemType As Integer
+        Dim retval As Long
 
         ' Check to make sure file named properly
         If UCase(Right(FileName, 4)) <> ".DOC" Then
@@ -243,19 +240,19 @@ Public Class EclipseVault
             Throw New InfoSystemException("EclipseVault.DocushareDelete: search failed for " & Title)
         End If
 
-        readonlydsips = New DSITEMENUMLib.ItemEnum
+        foundItems = New DSITEMENUMLib.ItemEnum
 
-        retval = readonlydsips.load(DSCONTF_FOUNDITEMS, gw.DSItemListFile)
-        readonlydsips.reset()
+        retval = foundItems.load(DSCONTF_FOUNDITEMS, gw.DSItemListFile)
+        foundItems.reset()
 
-        While readonlydsips.NextPos <> 0
-            readonlydsip1 = readonlydsips.nextItem
+        While foundItems.NextPos <> 0
+            foundItem = foundItems.nextItem
 
-            If readonlydsip1.Title = Title Then
+            If foundItem.Title = Title Then
                 ' Each found item is opened again by its handle so that it can be deleted.
-                dsip = _dsServer.CreateObject(readonlydsip1.Handle)
-                dsip.Parent = gw.DSCollHandle
-                retval = dsip.DSDelete()
+                item = _dsServer.CreateObject(foundItem.Handle)
+                item.Parent = gw.DSCollHandle
+                retval = item.DSDelete()
                 If retval <> DSAXES_SUCCESS Then
                     Throw New InfoSystemException("EclipseVault.DocushareDelete: deletion of duplicate unsuccessful for" & Title)
                 End If
