@@ -25,7 +25,7 @@ Public Class FloorActionFeedGenerator
     End Sub
 
     Public Function UpdateFeed() As Boolean Implements RssFeedGenerator.UpdateFeed
-        Dim html, pdf, sdate, desc, pubDate, link As String
+        Dim html, pdf, sdate, desc, pubDate As String
 
         Dim rssFile As StreamWriter
         Dim rssFilePath, rssFilePath2 As String
@@ -66,7 +66,6 @@ Public Class FloorActionFeedGenerator
             ' An empty table still produces a valid feed with the channel header and no items.
             While rdr.Read()
                 ' get the description value
-                link = rdr("Title").ToString
                 pubDate = RssShared.RssDateFormat(CDate(rdr("PubDate")))
 
                 html = rdr("HTML_link").ToString
@@ -248,21 +247,21 @@ Public Class StatusFeedGenerator
             rdr = cmd.ExecuteReader()
 
             Dim status_key As Integer
-            Dim pubdate, desc, sdate, m As String
+            Dim pubdate, sdate, measure As String
             Dim link, filePath, filePath2 As String
-            Dim board As String
-            m = _measureType & CType(_measureNumber, String)
-            link = SharedStuff.WebsiteLink & SharedStuff.SessionLink & SharedStuff.StatusLink & m
+            Dim chamber As String
+            measure = _measureType & _measureNumber
+            link = SharedStuff.WebsiteLink & SharedStuff.SessionLink & SharedStuff.StatusLink & measure
 
-            filePath2 = SharedStuff.Web2Path & SharedStuff.SessionPath & SharedStuff.RssPath & m & ".xml"
-            filePath = SharedStuff.Web1Path & SharedStuff.SessionPath & SharedStuff.RssPath & m & ".xml"
+            filePath2 = SharedStuff.Web2Path & SharedStuff.SessionPath & SharedStuff.RssPath & measure & ".xml"
+            filePath = SharedStuff.Web1Path & SharedStuff.SessionPath & SharedStuff.RssPath & measure & ".xml"
 
             ' This generator writes the Web1 file first and copies it to Web2.
             rssFile = My.Computer.FileSystem.OpenTextFileWriter(filePath, False)
 
             rssFile.WriteLine("<rss version='2.0'>")
             rssFile.WriteLine("<channel>")
-            rssFile.WriteLine("<title>" & m & " Status Feed</title>")
+            rssFile.WriteLine("<title>" & measure & " Status Feed</title>")
             rssFile.WriteLine("<link>" & link & "</link>")
             rssFile.WriteLine("<description>Telmerio State Legislature bill status information, updated frequently.</description>")
             rssFile.WriteLine("<pubDate>" & RssShared.RssDateFormat(Now) & "</pubDate>")
@@ -274,20 +273,20 @@ Public Class StatusFeedGenerator
                 status_key = CInt(rdr("status_key"))
                 pubdate = RssShared.RssDateFormat(CDate(rdr("status_date")))
                 sdate = Format(rdr("status_date"), "M/d/yy")
-                board = rdr("entered_by").ToString
+                chamber = rdr("entered_by").ToString
                 ' Only "H" and "S" name a chamber. The trailing space lets "Status Update" follow
                 ' directly, and any other value leaves the chamber out.
-                If board = "H" Then
-                    board = "House "
-                ElseIf board = "S" Then
-                    board = "Senate "
+                If chamber = "H" Then
+                    chamber = "House "
+                ElseIf chamber = "S" Then
+                    chamber = "Senate "
                 Else
-                    board = ""
+                    chamber = ""
                 End If
                 ' output it
                 rssFile.WriteLine("<item>")
-                rssFile.WriteLine("<title>" & sdate & " " & m & ": " & System.Security.SecurityElement.Escape(rdr("status_text").ToString) & "</title>")
-                rssFile.WriteLine("<description>" & sdate & " " & m & ": " & board & "Status Update</description>")
+                rssFile.WriteLine("<title>" & sdate & " " & measure & ": " & System.Security.SecurityElement.Escape(rdr("status_text").ToString) & "</title>")
+                rssFile.WriteLine("<description>" & sdate & " " & measure & ": " & chamber & "Status Update</description>")
                 rssFile.WriteLine("<pubDate>" & pubdate & "</pubDate>")
                 rssFile.WriteLine("<link>" & link & "</link>")
                 ' This guid is only the prefix plus status_key, with no measure in it, so it
@@ -333,8 +332,7 @@ Public Class RssShared
         Dim dt As DateTime
         dt = DateAdd(DateInterval.Hour, 10, aDate)
         ' Format uses the current culture, so the day and month abbreviations follow that culture.
-        Dim s As String = Format(dt, "ddd, dd MMM yyyy HH:mm:ss") & " GMT"
-        Return s
+        Return Format(dt, "ddd, dd MMM yyyy HH:mm:ss") & " GMT"
     End Function
 
 End Class
