@@ -24,12 +24,6 @@ Public Class GridViewExportUtil
         HttpContext.Current.Response.AddHeader("content-disposition", String.Format("attachment; filename={0}", filename))
         HttpContext.Current.Response.ContentType = "text/csv"
 
-        Dim index As Integer
-        Dim sw As New StringWriter()
-        Dim table As New Table()
-        table.GridLines = gv.GridLines
-        ' export the Datagrid to text
-        index = 0
         If gv.HeaderRow IsNot Nothing Then
             PrepareControlForExport(gv.HeaderRow)
             Dim theCells As New ArrayList
@@ -105,13 +99,10 @@ Public Class GridViewExportUtil
         HttpContext.Current.Response.AddHeader("content-disposition", String.Format("attachment; filename={0}", fileName))
         HttpContext.Current.Response.ContentType = "application/ms-excel"
 
-        Dim index As Integer
         Dim sw As New StringWriter()
         Dim hw As New HtmlTextWriter(sw)
         Dim table As New Table()
         table.GridLines = gv.GridLines
-        ' export the Datagrid to text
-        index = 0
 
         If gv.HeaderRow IsNot Nothing Then
             PrepareControlForExport(gv.HeaderRow)
@@ -119,16 +110,16 @@ Public Class GridViewExportUtil
             BreakItUp(gv.HeaderRow, theCells)
             Dim theRow As New TableRow
             For Each cell As String In theCells
-                Dim dummy As New TableCell
+                Dim theCell As New TableCell
                 If cell Like "Measure, Title, and Description" Then
-                    dummy.Text = "Measure No."
+                    theCell.Text = "Measure No."
                 Else
-                    dummy.Text = cell
+                    theCell.Text = cell
                 End If
-                theRow.Cells.Add(dummy)
+                theRow.Cells.Add(theCell)
                 ' Also fires for a header whose own text is "Measure No.", which then gains the
                 ' three extra columns too.
-                If dummy.Text = "Measure No." Then
+                If theCell.Text = "Measure No." Then
                     For x As Integer = 1 To 3
                         Dim theNextCell As New TableCell
                         Select Case x
@@ -143,7 +134,7 @@ Public Class GridViewExportUtil
                         theNextCell.Dispose()
                     Next
                 End If
-                dummy.Dispose()
+                theCell.Dispose()
             Next
 
 
@@ -159,32 +150,30 @@ Public Class GridViewExportUtil
             BreakItUp(r, rowCells)
             Dim theRow As New TableRow
             For i = 0 To rowCells.Count - 1
-                Dim dummy As New TableCell
+                Dim theCell As New TableCell
                 Dim theText As String = Trim(CStr(rowCells(i)))
                 If theText = "D" Or theText = "S" Or theText = "H" Then
                     'this checks for the measure number common columns.  In the RPT, these get left together (i.e. Type: X, Number: 99)
                     'While we could just read out the contents of the columns (which would be fine for csv), this would be 
                     'little help for anyone reading the csv file itself, so we have to reconsititute the string.
-                    dummy.Text = theText + " " + CStr(rowCells(i + 1)) + ": " + CStr(rowCells(i + 2))
+                    theCell.Text = theText + " " + CStr(rowCells(i + 1)) + ": " + CStr(rowCells(i + 2))
                     i = i + 2
                 Else
-                    dummy.Text = theText
+                    theCell.Text = theText
                 End If
 
-                theRow.Cells.Add(dummy)
-                dummy.Dispose()
+                theRow.Cells.Add(theCell)
+                theCell.Dispose()
             Next
             table.Rows.Add(theRow)
             theRow.Dispose()
         Next
         If gv.FooterRow IsNot Nothing Then
-            Dim theRow As New TableRow
             PrepareControlForExport(gv.FooterRow)
             ' The footer is the grid's own row rather than one rebuilt from Labels, so it renders
             ' with whatever controls remain after preparation. Adding it moves it out of the grid
             ' into this table.
             table.Rows.Add(gv.FooterRow)
-            theRow.Dispose()
         End If
         table.RenderControl(hw)
 
@@ -206,7 +195,7 @@ Public Class GridViewExportUtil
 
             If TypeOf current Is Label Then
 
-                theArray.Add(CStr(DirectCast(current, Label).Text))
+                theArray.Add(DirectCast(current, Label).Text)
 
             End If
 
@@ -235,11 +224,11 @@ Public Class GridViewExportUtil
 
                 control.Controls.Remove(current)
 
-                Dim dummy As New Label
-                dummy.Text = CStr(DirectCast(current, LinkButton).Text)
+                Dim theLabel As New Label
+                theLabel.Text = DirectCast(current, LinkButton).Text
 
-                control.Controls.AddAt(i, dummy)
-                dummy.Dispose()
+                control.Controls.AddAt(i, theLabel)
+                theLabel.Dispose()
 
             ElseIf TypeOf current Is ImageButton Then
 
@@ -249,11 +238,11 @@ Public Class GridViewExportUtil
 
                 control.Controls.Remove(current)
                 'exclude hyperlinks from web reports
-                Dim dummy As New Label
-                dummy.Text = CStr(DirectCast(current, HyperLink).Text)
+                Dim theLabel As New Label
+                theLabel.Text = DirectCast(current, HyperLink).Text
 
-                control.Controls.AddAt(i, dummy)
-                dummy.Dispose()
+                control.Controls.AddAt(i, theLabel)
+                theLabel.Dispose()
 
 
             ElseIf TypeOf current Is DropDownList Then

@@ -380,7 +380,7 @@ Public Class Webreports
 
         ' The type codes here are lowercase, while the other reports use uppercase. Whether they
         ' match depends on the database collation. Measures listed in vw_advcons are excluded.
-        Dim sql As String = "select * from vw_measure where gm_type=2 and type in ('gm', 'jc', 'dc', 'mc') and p_key not in (select p_key from vw_advcons) order by type, number"
+        Dim sql As String = "select * from vw_measure where gm_type=" & GMType.RptToLeg & " and type in ('gm', 'jc', 'dc', 'mc') and p_key not in (select p_key from vw_advcons) order by type, number"
 
         Dim cmd As New SqlClient.SqlCommand(sql)
 
