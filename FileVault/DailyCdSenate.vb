@@ -229,7 +229,7 @@ Public Class DailyCdSenate : Inherits FileVault
 
             Dim sqlcnn As New SqlConnection(SharedStuff.TestClerksConnString)
             Dim prev_bill_type As String = ""
-            Dim bill_no As String = ""
+            Dim prev_bill_number As String = ""
             Dim committee_report As String = ""
             Dim doc_type As String
             Dim res As String
@@ -287,8 +287,8 @@ Public Class DailyCdSenate : Inherits FileVault
                 ' A bill's row is held back and written only when the next file names a different
                 ' type or number. All files of one bill must therefore be adjacent in the sorted
                 ' list, and the last row is written after the loop.
-                If prev_bill_type = "" And bill_no = "" Then
-                ElseIf bill_type <> prev_bill_type Or bill_number <> bill_no Then
+                If prev_bill_type = "" And prev_bill_number = "" Then
+                ElseIf bill_type <> prev_bill_type Or bill_number <> prev_bill_number Then
                     row = "<tr>" & COMMITTEE_REPORT_LABEL & VIEW_STATUS_LABEL & MEASURE_LABEL & "</tr>" : HTMLFileDigest.WriteLine(row)
                     COMMITTEE_REPORT_LABEL = "<td class=""boldborder"" rowspan=""2""></td>"
                     VIEW_STATUS_LABEL = "<td></td>"
@@ -427,7 +427,7 @@ Public Class DailyCdSenate : Inherits FileVault
                 End Select
 
                 prev_bill_type = bill_type
-                bill_no = bill_number
+                prev_bill_number = bill_number
                 committee_report = ""
 
             Next 'MyFile
